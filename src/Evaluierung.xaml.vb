@@ -1,0 +1,16 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.ComponentModel.DataAnnotations
+Imports ISH.Wpf.Common
+Imports ISH.Wpf.Controls
+
+''' <summary>
+''' Defect review grid; its columns are declared in the XAML.
+''' </summary>
+Public Class Evaluierung
+
+  Private Sub AuftragMatrixEdit_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+
+  End Sub
+
+End Class
