@@ -185,6 +185,33 @@ Partial Public Class AuftragEditViewModel
         m_PluginManager = PMan
         m_SecPolicy = SecPol
         m_InstanceID = InstanceID
+        ' The layout's editability follows the rights of the handed policy.
+        EditableConverter.CanWrite = SecPol.AllowWrite
+        EditableConverter.GroupLevel = SecPol.GroupLevel
+
+        m_CommandTestSave = New DelegateCommand(Of String)(AddressOf OnSaveOnly, AddressOf OnCanSave)
+        m_CommandSaveOnly = New DelegateCommand(Of String)(AddressOf OnSaveOnly, AddressOf OnCanSave)
+        m_CommandSave = New DelegateCommand(Of String)(AddressOf OnSave, AddressOf OnCanSave)
+        m_CommandStandortChanged = New DelegateCommand(Of Object)(AddressOf OnStandortChanged, AddressOf OnCanStandortChanged)
+        m_CommandCancel = New DelegateCommand(Of String)(AddressOf OnCancel)
+        m_CommandPrint = New DelegateCommand(Of String)(AddressOf OnPrint, AddressOf OnCanPrint)
+        m_CommandNewSubAuftrag = New DelegateCommand(Of Object)(AddressOf OnNewSubAuftrag, AddressOf OnCanNewSubAuftrag)
+        m_CommandDeleteSubAuftrag = New DelegateCommand(Of Object)(AddressOf OnDeleteSubAuftrag, AddressOf OnCanDeleteSubAuftrag)
+        m_CommandShowPosDocuments = New DelegateCommand(Of Object)(AddressOf OnShowPosDocuments, AddressOf OnCanShowPosDocuments)
+        m_CommandEditSubAuftrag = New DelegateCommand(Of Object)(AddressOf OnEditSubAuftrag)
+        m_CommandSetStatus = New DelegateCommand(Of Object)(AddressOf OnSetStatus, AddressOf OnCanSetStatus)
+        m_CommandSelectPerson = New DelegateCommand(Of FrameworkElement)(AddressOf OnSelectPerson)
+        m_CommandDocuments = New DelegateCommand(Of String)(AddressOf OnDocuments, AddressOf OnCanDocuments)
+        m_CommandSelectStandort = New DelegateCommand(Of String)(AddressOf OnSelectStandort, AddressOf OnCanSelectStandort)
+        m_CommandNewKat = New DelegateCommand(Of String)(AddressOf OnNewKat, AddressOf OnCanNewKat)
+        m_BearbeitenCommand = New DelegateCommand(Of Object)(AddressOf OnBearbeitenRechnung, AddressOf OnCanBearbeitenRechnung)
+        m_CommandCreatePos = New DelegateCommand(Of Object)(AddressOf OnCreatePos, AddressOf OnCanCreatePos)
+        m_CommandHistory = New DelegateCommand(Of String)(AddressOf OnHistory, AddressOf OnCanHistory)
+        m_CommandGoToMangel = New DelegateCommand(Of String)(AddressOf OnGoToMangel, AddressOf OnCanGoToMangel)
+        m_CommandGoToAnlage = New DelegateCommand(Of String)(AddressOf OnGoToAnlage, AddressOf OnCanGoToAnlage)
+        m_CommandInsertTemplatePosFast = New DelegateCommand(Of DataRowView)(AddressOf OnInsertTemplatePosFast)
+        m_CommandInsertTemplatePos = New DelegateCommand(Of String)(AddressOf OnInsertTemplatePos, AddressOf OnCanInsertTemplatePos)
+        m_CommandSchlagwoerter = New DelegateCommand(Of Object)(AddressOf OnSchlagwoerter)
 
         ' The caches are loaded through m_DataSource, so it has to be set before this call.
         LoadBereichIndependendCache()

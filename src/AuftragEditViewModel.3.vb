@@ -166,11 +166,14 @@ Partial Public Class AuftragEditViewModel
 
         ' This is set even when there are no rows, so an empty table clears the previous summary.
         PosSum = PosSumText
+        SummeGPVorschau = GetSummeGPVorschau()
 
     End Sub
 
 
     Private Sub m_SelectionSubAuftraegeTable_DefaultViewListChanged(sender As Object, e As ComponentModel.ListChangedEventArgs)
+        SummeAufwandGesch = GetSummeAufwandGesch()
+        SummeVorschau = GetSummeVorschau()
     End Sub
 
 #Region "Private Members"

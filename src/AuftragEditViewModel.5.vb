@@ -315,6 +315,7 @@ Partial Public Class AuftragEditViewModel
                 If param = "ApplicationExit" Then OnCancel(param)
             Else
                 SelectionSubPos = Nothing
+                CloseAllReportWindows()
                 RaiseEvent Closed()
 
 

@@ -105,8 +105,20 @@ Partial Public Class AuftragEditViewModel
         End Get
     End Property
 
+    ''' <summary>
+    ''' The sub-order is marked deleted through the host at once and leaves the list, so a later
+    ''' save neither stores nor deletes it again.
+    ''' </summary>
     Private Sub OnDeleteSubAuftrag(param As Object)
-
+        Dim rowView As DataRowView = TryCast(param, DataRowView)
+        If rowView Is Nothing Then Return
+        If Not IsDBNull(rowView("ID")) Then
+            MarkDeleted(m_DataSource, rowView("ID"), DRARALIOSecurityProvider.CurrentUser.ID, True)
+        End If
+        m_EnableSubAuftraegeRowChangedEvent = False
+        rowView.Row.Delete()
+        rowView.Row.AcceptChanges()
+        m_EnableSubAuftraegeRowChangedEvent = True
     End Sub
 
     Private Function OnCanDeleteSubAuftrag(param As Object) As Boolean

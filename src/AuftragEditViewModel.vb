@@ -72,7 +72,7 @@ Partial Public Class AuftragEditViewModel
 
     Public Property IsNewAuftrag As Boolean
 
-    Private AdditionalData As AdditionalAuftragData
+    Private AdditionalData As New AdditionalAuftragData
 
     Private m_ColumnPositions As Object
 
@@ -118,7 +118,7 @@ Partial Public Class AuftragEditViewModel
 
     Public Property SubPosDataGrid As ISH.Wpf.Controls.DataGrid
 
-    Private m_LiegBearbeiterConverter As LiegBearbeiterConverter
+    Private m_LiegBearbeiterConverter As New LiegBearbeiterConverter
 
     Private Sub GetBearbeiter(standort As Object)
         ' The converter's result is used without a null check, so it must always return a table.
@@ -150,7 +150,7 @@ Partial Public Class AuftragEditViewModel
         End Set
     End Property
 
-    Dim m_ReportWindows As Dictionary(Of Guid, FReports)
+    Dim m_ReportWindows As New Dictionary(Of Guid, FReports)
 
     Private m_StdPrior As Integer
 
@@ -186,11 +186,11 @@ Partial Public Class AuftragEditViewModel
     Private Shared KatOCache As DataView
     Private Shared KatUCache As DataView
 
-    Private m_SendStatus As HashSet(Of Integer)
+    Private m_SendStatus As New HashSet(Of Integer)
 
     Private m_InstanceID As Guid
     Private m_RecentAddedRow As DataRow
-    Private m_EnablePositionRowChanged As Boolean
+    Private m_EnablePositionRowChanged As Boolean = True
     Private m_CanExecuteChangedRaised As Boolean
 
     Private Const MsgNotSendable As String = "Bei dem aktuellen Status muss ein Firmenpostfach mit Mailversandkennzeichnung ""Auftrag"" und Emailadresse oder ein Ausführender/Bearbeiter ausgewählt werden."
@@ -209,7 +209,7 @@ Partial Public Class AuftragEditViewModel
     Private m_CommandPrint As DelegateCommand(Of String)
 
     Private m_CommandNewSubAuftrag As DelegateCommand(Of Object)
-    Private m_NotCopyColumns As String()
+    Private m_NotCopyColumns As String() = {"id", "parentid", "auftragsnummer", "auftragsnummer_jahr", "auftragsnummer_nummer", "jahr", "nummer", "kurztitel", "statusnum", "statusbem"}
     Private m_CommandDeleteSubAuftrag As DelegateCommand(Of Object)
     Private m_CommandShowPosDocuments As DelegateCommand(Of Object)
     Private m_CommandEditSubAuftrag As DelegateCommand(Of Object)
@@ -219,6 +219,12 @@ Partial Public Class AuftragEditViewModel
 
 
     Public Event GetATVDocPath As GetATVDocPathEventHandler
+
+    ''' <summary>
+    ''' Further document categories and words that the document dialog shows beside the order's own.
+    ''' </summary>
+    Public Property DocumentsExtraCatIds As IEnumerable(Of Integer) = New Integer() {}
+    Public Property DocumentsExtraWordIds As IEnumerable(Of Integer) = New Integer() {}
 
     Private m_CommandSelectStandort As DelegateCommand(Of String)
 
@@ -349,6 +355,7 @@ Partial Public Class AuftragEditViewModel
             OnPropertyChanged("Auftrag2Edit")
             SaveRaiseCanExecuteChanged()
             LoadColumnPositions()
+            UpdateReportWindows()
             m_IsAuftrag2EditChanging = False
         End Set
     End Property

@@ -76,12 +76,12 @@ Public Class AuftragValidation
         ' Deleted rows are filtered out before the validators run.
         Dim cleanArray = From row In positions Where row.RowState <> DataRowState.Deleted
         Dim pos As DataTable
-        ' CopyToDataTable throws on an empty sequence, so with no remaining rows the original
-        ' table is passed instead.
+        ' CopyToDataTable throws on an empty sequence, so with no remaining rows an empty copy of
+        ' the table is passed instead.
         If cleanArray.Any Then
             pos = cleanArray.CopyToDataTable()
         Else
-            pos = positions
+            pos = positions.Clone()
         End If
 
         For Each rule In rules2call

@@ -102,10 +102,46 @@ Public Class ucTemplatePosListTree
         End If
     End Sub
 
+    ''' <summary>
+    ''' Adds a template at the top of the selected node's catalogue.
+    ''' </summary>
     Private Sub MnuAddRoot_Click(sender As Object, e As RoutedEventArgs)
+        Dim katalog As MyTreeViewItem = ViewModel?.SelectedItem
+        Do While katalog IsNot Nothing AndAlso Not katalog.IsKatalog
+            katalog = TryCast(katalog.Parent, MyTreeViewItem)
+        Loop
+        AddTemplateItem(katalog)
     End Sub
 
     Private Sub MnuAddSubNode_Click(sender As Object, e As RoutedEventArgs)
+        AddTemplateItem(ViewModel?.SelectedItem)
+    End Sub
+
+    ''' <summary>
+    ''' Adds a template row below target, built like the copy that drag and drop makes and
+    ''' numbered after target's last child, e.g. "2.1.3" as the third child of "2.1".
+    ''' </summary>
+    Private Sub AddTemplateItem(target As MyTreeViewItem)
+        If target Is Nothing Then Return
+        Dim result As String = If(target.IsKatalog, "", target.PosNrGes.Replace(".", "-") & "-") & (target.Items.Count + 1)
+        Dim tmpRowView As DataRowView = ViewModel.TemplatePos.AddNew
+        tmpRowView.BeginEdit()
+        tmpRowView("IsKatalog") = False
+        tmpRowView("IsElement") = True
+        tmpRowView("KATALOG_UID") = target.ItemDataRow("KATALOG_UID").ToString
+        tmpRowView("TEMPLATE_POS_UID") = System.Guid.NewGuid.ToString
+        tmpRowView("POS_NR_GES") = result.Replace("-", ".")
+        Dim strArray() As String = result.Split("-")
+        For i As Integer = 0 To 4
+            tmpRowView("POS_NR_EB" & i) = If(i < strArray.Length, strArray(i), String.Empty)
+        Next
+
+        Dim newTreeItm As New MyTreeViewItem(tmpRowView)
+        target.Items.Add(newTreeItm)
+        ViewModel.m_NewItemInsert = True
+        ViewModel.TreeViewDragDropUpdate = newTreeItm
+        ViewModel.SetMyTreeViewItems(target, False)
+        ViewModel.m_NewItemInsert = False
     End Sub
 
     ''' <summary>
@@ -126,7 +162,7 @@ Public Class ucTemplatePosListTree
     End Sub
 
     Private Sub FrameworkElement_PreviewMouseDown(sender As Object, e As MouseButtonEventArgs)
-        Dim Cell As DataGridCell = sender
+        Dim Cell As System.Windows.Controls.DataGridCell = sender
         If Not Cell Is Nothing AndAlso Cell.IsSelected Then
             Dim dr As DataRowView = Cell.DataContext
             If Not IsDBNull(dr("IsRoot")) AndAlso dr("IsRoot") Then
