@@ -26,4 +26,15 @@ Public Class FilteredComboBox
         Search_Click()
     End Sub
 
+    ''' <summary>
+    ''' Lists the items in a filter window; the row chosen there is selected in this box.
+    ''' </summary>
+    Protected Overrides Sub Search_Click()
+        Dim items As DataView = TryCast(cmbInternal.ItemsSource, DataView)
+        If items IsNot Nothing Then
+            Dim filter As New FilterWindow(items, cmbInternal)
+            filter.ShowDialog()
+        End If
+    End Sub
+
 End Class

@@ -2,9 +2,7 @@
 ' that the Auftrag.Core XAML names. Each inherits the fitting WPF column.
 Option Strict On
 
-Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Windows.Data
 
 Namespace ISH.Wpf.Controls
 
@@ -28,28 +26,9 @@ Namespace ISH.Wpf.Controls
         Inherits System.Windows.Controls.DataGridTemplateColumn
     End Class
 
-    ''' <summary>
-    ''' A bound date column: shows the value as a short date and edits it with a DatePicker.
-    ''' </summary>
+    ''' <summary>A date column, shown and edited as text (WPF's DataGridTextColumn).</summary>
     Public Class DateColumn
-        Inherits DataGridBoundColumn
-
-        Protected Overrides Function GenerateElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
-            Dim text As New TextBlock With {.Margin = New Thickness(2, 0, 2, 0), .VerticalAlignment = VerticalAlignment.Center}
-            Dim b = TryCast(Binding, Binding)
-            If b IsNot Nothing Then
-                text.SetBinding(TextBlock.TextProperty, New Binding With {
-                    .Path = b.Path, .Mode = BindingMode.OneWay, .StringFormat = "d",
-                    .Converter = b.Converter, .ConverterParameter = b.ConverterParameter})
-            End If
-            Return text
-        End Function
-
-        Protected Overrides Function GenerateEditingElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
-            Dim picker As New DatePicker
-            If Binding IsNot Nothing Then picker.SetBinding(DatePicker.SelectedDateProperty, Binding)
-            Return picker
-        End Function
+        Inherits System.Windows.Controls.DataGridTextColumn
     End Class
 
 End Namespace

@@ -31,18 +31,6 @@ Namespace ISH.Wpf.Controls
                 m_Inner.Cancel = value
             End Set
         End Property
-
-        Public ReadOnly Property Row As DataGridRow
-            Get
-                Return m_Inner.Row
-            End Get
-        End Property
-
-        Public ReadOnly Property EditAction As DataGridEditAction
-            Get
-                Return m_Inner.EditAction
-            End Get
-        End Property
     End Class
 
     ''' <summary>Arguments of <see cref="DataGrid.CellEditEnding"/>; Cancel is handed back to WPF.</summary>
@@ -68,24 +56,6 @@ Namespace ISH.Wpf.Controls
         Public ReadOnly Property Column As DataGridColumn
             Get
                 Return m_Inner.Column
-            End Get
-        End Property
-
-        Public ReadOnly Property Row As DataGridRow
-            Get
-                Return m_Inner.Row
-            End Get
-        End Property
-
-        Public ReadOnly Property EditingElement As System.Windows.FrameworkElement
-            Get
-                Return m_Inner.EditingElement
-            End Get
-        End Property
-
-        Public ReadOnly Property EditAction As DataGridEditAction
-            Get
-                Return m_Inner.EditAction
             End Get
         End Property
     End Class
@@ -120,12 +90,6 @@ Namespace ISH.Wpf.Controls
             Set(value As DataGridColumn)
                 m_Inner.Column = value
             End Set
-        End Property
-
-        Public ReadOnly Property PropertyName As String
-            Get
-                Return m_Inner.PropertyName
-            End Get
         End Property
     End Class
 

@@ -17,11 +17,6 @@ Namespace ISH.Wpf.Common
         Public Shared ReadOnly DisplayNameProperty As DependencyProperty =
             DependencyProperty.RegisterAttached("DisplayName", GetType(Object), GetType(GridViewColumnHelper), New PropertyMetadata(Nothing))
 
-        Public Shared Function GetDisplayName(column As DataGridColumn) As Object
-            If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
-            Return column.GetValue(DisplayNameProperty)
-        End Function
-
         Public Shared Sub SetDisplayName(column As DataGridColumn, value As Object)
             If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
             column.SetValue(DisplayNameProperty, value)

@@ -67,8 +67,6 @@ Namespace TORTERIO.BLL
             If grid IsNot Nothing Then
                 RemoveHandler grid.AutoGeneratingColumn, AddressOf Grid_AutoGeneratingColumn
                 AddHandler grid.AutoGeneratingColumn, AddressOf Grid_AutoGeneratingColumn
-                RemoveHandler grid.MouseDoubleClick, AddressOf Grid_MouseDoubleClick
-                AddHandler grid.MouseDoubleClick, AddressOf Grid_MouseDoubleClick
                 grid.IsReadOnly = True
                 grid.CanUserAddRows = False
                 grid.SelectionMode = DataGridSelectionMode.Single
@@ -80,10 +78,6 @@ Namespace TORTERIO.BLL
 
         Private Sub Grid_AutoGeneratingColumn(sender As Object, e As DataGridAutoGeneratingColumnEventArgs)
             If m_HiddenColumns.Contains(e.PropertyName) Then e.Cancel = True
-        End Sub
-
-        Private Sub Grid_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
-            If SelectedRow() IsNot Nothing Then OK_Click(sender, e)
         End Sub
 
         Private Function SelectedRow() As DataRowView

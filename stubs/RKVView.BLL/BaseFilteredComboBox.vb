@@ -54,15 +54,6 @@ Namespace TORTERIO.BLL
             End Set
         End Property
 
-        Public Property SelectedItem As Object
-            Get
-                Return If(InternalComboBox Is Nothing, Nothing, InternalComboBox.SelectedItem)
-            End Get
-            Set(value As Object)
-                If InternalComboBox IsNot Nothing Then InternalComboBox.SelectedItem = value
-            End Set
-        End Property
-
         Public Property SelectedIndex As Integer
             Get
                 Return If(InternalComboBox Is Nothing, -1, InternalComboBox.SelectedIndex)

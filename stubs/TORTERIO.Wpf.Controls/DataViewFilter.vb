@@ -36,16 +36,6 @@ Namespace TORTERIO.Wpf.Controls
             End Set
         End Property
 
-        ''' <summary>The filter text (the text box's text).</summary>
-        Public Property Text As String
-            Get
-                Return m_TextBox.Text
-            End Get
-            Set(value As String)
-                m_TextBox.Text = value
-            End Set
-        End Property
-
         Private Sub ApplyFilter()
             If m_DataView Is Nothing OrElse m_DataView.Table Is Nothing Then Return
             Dim text = If(m_TextBox.Text, "").Trim()

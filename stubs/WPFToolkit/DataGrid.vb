@@ -35,18 +35,6 @@ Namespace Microsoft.Windows.Controls
                 m_Inner.Cancel = value
             End Set
         End Property
-
-        Public ReadOnly Property Row As DataGridRow
-            Get
-                Return m_Inner.Row
-            End Get
-        End Property
-
-        Public ReadOnly Property EditAction As DataGridEditAction
-            Get
-                Return m_Inner.EditAction
-            End Get
-        End Property
     End Class
 
     ''' <summary>WPF's DataGrid with the toolkit's RowEditEnding event and CancelEdit overload.</summary>
