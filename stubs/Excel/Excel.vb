@@ -34,12 +34,6 @@ Namespace Excel
 			Return book
 		End Function
 
-		Public ReadOnly Property Count As Integer
-			Get
-				Return _books.Count
-			End Get
-		End Property
-
 		Default Public ReadOnly Property Item(index As Integer) As Workbook
 			Get
 				Return _books(index - 1)
@@ -82,12 +76,6 @@ Namespace Excel
 			End If
 			Return sheet
 		End Function
-
-		Public ReadOnly Property Count As Integer
-			Get
-				Return _sheets.Count
-			End Get
-		End Property
 
 		' A 1-based position or a sheet name.
 		Default Public ReadOnly Property Item(index As Object) As Worksheet

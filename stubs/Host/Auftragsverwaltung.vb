@@ -341,8 +341,7 @@ Namespace ISH.BLL
             Return Tables.Create("TEMPLATE_POS_UID", "KATALOG_UID", "POS_NR_GES", "POS_NR_EB0", "POS_NR_EB1", "POS_NR_EB2",
                                  "POS_NR_EB3", "POS_NR_EB4", "TEXT1", "TEXT2", "TEXT3", "TEXT4", "TEXT5", "TEXT6",
                                  "AUFWAND_TYPID:Int32", "AUFWAND_WERT:Double", "AUFWAND_EINHEITID:Int32", "AUFWAND_TARIF",
-                                 "AUFWAND_KOSTEN", "KOSTEN_ID", "IsKatalog:Boolean", "IsElement:Boolean", "IsRoot:Boolean",
-                                 "IsSelected:Boolean")
+                                 "AUFWAND_KOSTEN", "KOSTEN_ID", "IsKatalog:Boolean", "IsElement:Boolean", "IsRoot:Boolean")
         End Function
 
 #End Region
