@@ -164,8 +164,9 @@ Public Class ucTemplatePosListTreeViewModel
     End Sub
 
     Private Sub WriteBack()
+        If m_ReadOnly Then Return
         Dim changes As DataTable = m_Templates.GetChanges()
-        If changes Is Nothing OrElse m_ReadOnly Then Return
+        If changes Is Nothing Then Return
         FMAuftragsverwaltung.SaveTemplatePos(m_ds, changes)
         m_Templates.AcceptChanges()
         SaveButtonEnabled = False
