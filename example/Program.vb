@@ -22,12 +22,15 @@ Module Program
         Dim view As New AuftragEdit(ds, 1, instanceId, AuftragEdit.AuftragEditType.Auftrag)
         viewModel.AuftragEdit = view
 
+        ' The host hands a new order as an accepted row with no ID.
         Dim auftraege = ISH.BLL.FMAuftragsverwaltung.GetAuftraege(ds, "-1", False, "", "", False, Nothing)
         Dim auftrag = auftraege.Rows.Add()
         auftrag("Bereich") = 1
         auftrag("StatusNum") = 10
         auftrag("Kurztitel") = "Neuer Auftrag"
         auftrag("Beginndatum") = Date.Today
+        auftrag("Kategorie") = 1
+        auftraege.AcceptChanges()
         viewModel.Auftrag2Edit = auftraege.DefaultView(0)
         view.DataContext = viewModel
 

@@ -140,7 +140,7 @@ Partial Public Class AuftragEditViewModel
                 newPosAuftragID = TORTERIO.BLL.FMAuftragsverwaltung.SaveAuftrag(m_DataSource, rowSubPosMassnahmen, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.ID)
                 If newPosAuftragID = 0 Then Throw New DataException("Eine Position konnte nicht gespeichert werden!")
                 rowSubPosMassnahmen("ID") = newPosAuftragID
-                If rowSubPosMassnahmen.RowState = DataRowState.Added AndAlso SelectionSubPosTable.Columns.Contains("TEMPLATE_POS_UID") AndAlso Not IsDBNull(rowSubPosMassnahmen("TEMPLATE_POS_UID")) Then
+                If rowSubPosMassnahmen.RowState = DataRowState.Added AndAlso rowSubPosMassnahmen.Table.Columns.Contains("TEMPLATE_POS_UID") AndAlso Not IsDBNull(rowSubPosMassnahmen("TEMPLATE_POS_UID")) Then
                     Call FMAuftragsverwaltung.InsertTemplatePosAssign(m_DataSource, rowSubPosMassnahmen("ID"), rowSubPosMassnahmen("TEMPLATE_POS_UID"))
                 End If
             Next
@@ -159,7 +159,7 @@ Partial Public Class AuftragEditViewModel
                 newPosAuftragID = TORTERIO.BLL.FMAuftragsverwaltung.SaveAuftrag(m_DataSource, rowSubPosEval, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.ID)
                 If newPosAuftragID = 0 Then Throw New DataException("Eine Position konnte nicht gespeichert werden!")
                 rowSubPosEval("ID") = newPosAuftragID
-                If rowSubPosEval.RowState = DataRowState.Added AndAlso SelectionSubPosTable.Columns.Contains("TEMPLATE_POS_UID") AndAlso Not IsDBNull(rowSubPosEval("TEMPLATE_POS_UID")) Then
+                If rowSubPosEval.RowState = DataRowState.Added AndAlso rowSubPosEval.Table.Columns.Contains("TEMPLATE_POS_UID") AndAlso Not IsDBNull(rowSubPosEval("TEMPLATE_POS_UID")) Then
                     Call FMAuftragsverwaltung.InsertTemplatePosAssign(m_DataSource, rowSubPosEval("ID"), rowSubPosEval("TEMPLATE_POS_UID"))
                 End If
             Next
@@ -256,7 +256,7 @@ Partial Public Class AuftragEditViewModel
         End Get
     End Property
     Private Sub OnStandortChanged(ByVal param As Object)
-        MessageBox.Show("pls work")
+        GetBearbeiter(Auftrag2Edit.Item("Standort"))
     End Sub
     Private Function OnCanStandortChanged(ByVal param As Object) As Boolean
         Return True

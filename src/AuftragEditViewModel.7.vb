@@ -61,9 +61,9 @@ Partial Public Class AuftragEditViewModel
         Dim nk As New NewKatWindow
         If nk.ShowDialog() Then
             FMAuftragsverwaltung.CreateNewKategorie(m_DataSource, nk.Text, Auftrag2Edit("Bereich"))
-            ' The current category is saved and restored around reloading the list, so
-            ' replacing the bound Kategorien list does not change the order's category.
-            Dim akt As Integer = Auftrag2Edit("Kategorie")
+            ' The current category, whatever it is, is saved and restored around reloading the
+            ' list, so replacing the bound Kategorien list does not change the order's category.
+            Dim akt As Object = Auftrag2Edit("Kategorie")
             Kategorien = FMAuftragsverwaltung.GetKategorien(m_DataSource, Auftrag2Edit("Bereich")).DefaultView
             Auftrag2Edit("Kategorie") = akt
         End If
@@ -298,10 +298,8 @@ Partial Public Class AuftragEditViewModel
                     Next
 
                     'neue Sortierung erzeugen
-                    Dim view As New DataView(SelectionSubPos.ToTable, "", "EB0,EB1,EB2,EB3,EB4", DataViewRowState.CurrentRows)
-                    ' ToTable creates a new DataTable, so after this assignment
-                    ' SelectionSubPos is backed by a sorted copy rather than the table the
-                    ' rows were added to.
+                    ' A sorted view over the same table the rows were added to.
+                    Dim view As New DataView(SelectionSubPos.Table, "", "EB0,EB1,EB2,EB3,EB4", DataViewRowState.CurrentRows)
                     SelectionSubPos = view
 
                 End If

@@ -209,7 +209,7 @@ Partial Public Class AuftragEditViewModel
     Private m_CommandPrint As DelegateCommand(Of String)
 
     Private m_CommandNewSubAuftrag As DelegateCommand(Of Object)
-    Private m_NotCopyColumns As String() = {"id", "parentid", "auftragsnummer", "auftragsnummer_jahr", "auftragsnummer_nummer", "jahr", "nummer", "kurztitel", "statusnum", "statusbem"}
+    Private m_NotCopyColumns As String() = {"id", "parentid", "auftragsnummer", "auftragsnummer_jahr", "auftragsnummer_nummer", "jahr", "nummer", "kurztitel", "statusnum", "statusbem", "isprinted", "doccount", "chdat", "chuid", "cruid"}
     Private m_CommandDeleteSubAuftrag As DelegateCommand(Of Object)
     Private m_CommandShowPosDocuments As DelegateCommand(Of Object)
     Private m_CommandEditSubAuftrag As DelegateCommand(Of Object)

@@ -270,26 +270,27 @@ Public Class ucTemplatePosListTree
                                     If MsgBox("Wollen Sie das Item nach " & DirectCast(target, MyTreeViewItem).Text & " verschieben? ", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                         Dim parentNode As MyTreeViewItem = CType(droppedTreeItm.Parent, MyTreeViewItem)
 
-                                        ' The new position is the target's PosNrGes plus "-" plus
-                                        ' the last character of the dragged item's PosNrGes. For
-                                        ' example, target "2.1" and item "3.4" give "2.1-4".
+                                        ' The new position, dash-separated, is the target's number
+                                        ' plus "-" plus the last character of the dragged item's
+                                        ' PosNrGes; on a catalogue that character alone. For
+                                        ' example, target "2.1" and item "3.4" give "2-1-4".
                                         Dim result As String = DirectCast(target, MyTreeViewItem).PosNrGes
                                         Dim ch As Char = droppedTreeItm.PosNrGes.Chars(droppedTreeItm.PosNrGes.Length - 1)
-                                        result = result & "-" & ch
+                                        result = If(DirectCast(target, MyTreeViewItem).IsKatalog, "", result.Replace(".", "-") & "-") & ch
 
                                         Dim same_pos As Boolean = False
                                         Dim cur_last As String = ""
 
-                                        ' Dots become dashes for the comparison, so "2.1-4" is
-                                        ' checked as "2-1-4" against each child. cur_last ends as
-                                        ' the last child's PosNrGes.
+                                        ' Each child's dotted PosNrGes is compared with dots as
+                                        ' dashes, so "2-1-4" matches the child "2.1.4". cur_last
+                                        ' ends as the last child's number, dash-separated.
                                         Dim check_txt As String = result.Replace(".", "-")
                                         If DirectCast(target, MyTreeViewItem).Items.Count > 0 Then
                                             For Each sameLevelTreeView As MyTreeViewItem In DirectCast(target, MyTreeViewItem).Items
-                                                If sameLevelTreeView.PosNrGes = check_txt Then
+                                                If sameLevelTreeView.PosNrGes.Replace(".", "-") = check_txt Then
                                                     same_pos = True
                                                 End If
-                                                cur_last = sameLevelTreeView.PosNrGes
+                                                cur_last = sameLevelTreeView.PosNrGes.Replace(".", "-")
                                             Next
                                         Else
                                             cur_last = 1
@@ -298,8 +299,8 @@ Public Class ucTemplatePosListTree
                                         If same_pos = True Then
                                             If MsgBox("Diese Vorlage existiert schon! Wollen Sie eine neue anlegen?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                                 ' Only the final character is taken as a digit and
-                                                ' raised by one. For example, "2.1.4" becomes
-                                                ' "2.1.5".
+                                                ' raised by one. For example, "2-1-4" becomes
+                                                ' "2-1-5".
                                                 Dim c_ As String = cur_last.Chars(cur_last.Length - 1)
                                                 Dim curNum1 As Integer = Integer.Parse(c_.ToString)
                                                 curNum1 = curNum1 + 1

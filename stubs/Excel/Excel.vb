@@ -1,6 +1,6 @@
 ' Stand-in for the Excel application that ExcelExporter drives late-bound through
 ' CreateObject("Excel.Application"); keeps workbooks, sheets and cells in memory so a test
-' can read back what was written.
+' can read back what was written. Formatting is taken and not kept.
 Imports System.Runtime.InteropServices
 
 Namespace Excel
@@ -64,36 +64,31 @@ Namespace Excel
 	Public Class Sheets
 		Private ReadOnly _sheets As New List(Of Worksheet)
 
-		' Places the new sheet after After, before Before, or at the end.
-		Public Function Add(Optional Before As Object = Nothing, Optional After As Object = Nothing) As Worksheet
+		' Places the new sheet after After, or at the end.
+		Public Function Add(Optional After As Object = Nothing) As Worksheet
 			Dim sheet As New Worksheet() With {.Name = "Sheet" & (_sheets.Count + 1)}
 			If After IsNot Nothing Then
 				_sheets.Insert(_sheets.IndexOf(DirectCast(After, Worksheet)) + 1, sheet)
-			ElseIf Before IsNot Nothing Then
-				_sheets.Insert(_sheets.IndexOf(DirectCast(Before, Worksheet)), sheet)
 			Else
 				_sheets.Add(sheet)
 			End If
 			Return sheet
 		End Function
 
-		' A 1-based position or a sheet name.
-		Default Public ReadOnly Property Item(index As Object) As Worksheet
+		' A 1-based position.
+		Default Public ReadOnly Property Item(index As Integer) As Worksheet
 			Get
-				If TypeOf index Is String Then Return _sheets.Find(Function(s) s.Name = CStr(index))
-				Return _sheets(CInt(index) - 1)
+				Return _sheets(index - 1)
 			End Get
 		End Property
 	End Class
 
 	Public Class Worksheet
-		Public Const MaxRows As Integer = 1048576
-		Public Const MaxColumns As Integer = 16384
+		Friend Const MaxRows As Integer = 1048576
+		Friend Const MaxColumns As Integer = 16384
 
 		' Cell values keyed by (row, column); empty cells have no entry.
 		Public ReadOnly Values As New Dictionary(Of (Integer, Integer), Object)
-		' Formatting assignments in order: the area, the member name and the value.
-		Public ReadOnly Formats As New List(Of (Area As Range, Name As String, Value As Object))
 
 		Public Property Name As String
 
@@ -140,8 +135,8 @@ Namespace Excel
 	End Class
 
 	Public Class Range
-		Public ReadOnly Sheet As Worksheet
-		Public ReadOnly Row1 As Integer, Col1 As Integer, Row2 As Integer, Col2 As Integer
+		Private ReadOnly Sheet As Worksheet
+		Friend ReadOnly Row1 As Integer, Col1 As Integer, Row2 As Integer, Col2 As Integer
 
 		Public Sub New(sheet As Worksheet, row1 As Integer, col1 As Integer, row2 As Integer, col2 As Integer)
 			Me.Sheet = sheet
@@ -181,14 +176,9 @@ Namespace Excel
 			End Set
 		End Property
 
-		' The cell at (row, column) counted from this range's top-left corner, 1-based.
-		' Assigning writes the cell's value.
-		Default Public Property Item(row As Integer, column As Integer) As Object
-			Get
-				Return New Range(Sheet, Row1 + row - 1, Col1 + column - 1, Row1 + row - 1, Col1 + column - 1)
-			End Get
+		' Writes the cell at (row, column) counted from this range's top-left corner, 1-based.
+		Default Public WriteOnly Property Item(row As Integer, column As Integer) As Object
 			Set(value As Object)
-				If TypeOf value Is Range Then value = DirectCast(value, Range).Value
 				SetCell(Row1 + row - 1, Col1 + column - 1, value)
 			End Set
 		End Property
@@ -207,58 +197,24 @@ Namespace Excel
 			End If
 		End Sub
 
-		' Formatting is recorded on the sheet, never per cell; reading returns the latest value
-		' set on an area covering this range.
-		Public Function GetFormat(name As String) As Object
-			For i = Sheet.Formats.Count - 1 To 0 Step -1
-				Dim f = Sheet.Formats(i)
-				If f.Name = name AndAlso f.Area.Row1 <= Row1 AndAlso f.Area.Col1 <= Col1 AndAlso f.Area.Row2 >= Row2 AndAlso f.Area.Col2 >= Col2 Then Return f.Value
-			Next
-			Return Nothing
-		End Function
-
-		Public Sub SetFormat(name As String, value As Object)
-			Sheet.Formats.Add((Me, name, value))
-		End Sub
-
-		Public Property NumberFormat As Object
-			Get
-				Return GetFormat("NumberFormat")
-			End Get
+		Public WriteOnly Property NumberFormat As Object
 			Set(value As Object)
-				SetFormat("NumberFormat", value)
 			End Set
 		End Property
 
-		Public Property HorizontalAlignment As Object
-			Get
-				Return GetFormat("HorizontalAlignment")
-			End Get
+		Public WriteOnly Property HorizontalAlignment As Object
 			Set(value As Object)
-				SetFormat("HorizontalAlignment", value)
 			End Set
 		End Property
 
-		Public Property WrapText As Object
-			Get
-				Return GetFormat("WrapText")
-			End Get
+		Public WriteOnly Property WrapText As Object
 			Set(value As Object)
-				SetFormat("WrapText", value)
 			End Set
 		End Property
 
-		Public ReadOnly Property Font As Font
-			Get
-				Return New Font(Me)
-			End Get
-		End Property
+		Public ReadOnly Property Font As New Font
 
-		Public ReadOnly Property Interior As Interior
-			Get
-				Return New Interior(Me)
-			End Get
-		End Property
+		Public ReadOnly Property Interior As New Interior
 
 		Public ReadOnly Property EntireColumn As Range
 			Get
@@ -280,44 +236,20 @@ Namespace Excel
 	End Class
 
 	Public Class Font
-		Private ReadOnly _range As Range
-
-		Public Sub New(range As Range)
-			_range = range
-		End Sub
-
-		Public Property Bold As Object
-			Get
-				Return _range.GetFormat("Font.Bold")
-			End Get
+		Public WriteOnly Property Bold As Object
 			Set(value As Object)
-				_range.SetFormat("Font.Bold", value)
 			End Set
 		End Property
 	End Class
 
 	Public Class Interior
-		Private ReadOnly _range As Range
-
-		Public Sub New(range As Range)
-			_range = range
-		End Sub
-
-		Public Property Pattern As Object
-			Get
-				Return _range.GetFormat("Interior.Pattern")
-			End Get
+		Public WriteOnly Property Pattern As Object
 			Set(value As Object)
-				_range.SetFormat("Interior.Pattern", value)
 			End Set
 		End Property
 
-		Public Property PatternColorIndex As Object
-			Get
-				Return _range.GetFormat("Interior.PatternColorIndex")
-			End Get
+		Public WriteOnly Property PatternColorIndex As Object
 			Set(value As Object)
-				_range.SetFormat("Interior.PatternColorIndex", value)
 			End Set
 		End Property
 	End Class

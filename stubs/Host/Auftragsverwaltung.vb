@@ -1,10 +1,14 @@
 ' Stand-in for the host's business layer for orders (ISH.BLL, with the TORTERIO.BLL names
 ' inheriting it). No database runs: each data call answers with a new table that has the columns
-' its callers read and no rows, or with a neutral value.
+' its callers read and no rows, or with a neutral value. GetAuftragFromID answers one row with the
+' given ID, and the stand-in counts IDs and order numbers up from 1. The template catalogues are
+' rows of the template table (IsKatalog True, name in TEXT1). The stored layouts: by Bereich and
+' per user the newer form with ucPositionsSubAuftraege; by edit ID the older form with the
+' toolkit's grids dgPos and dgSub.
 Namespace ISH.BLL
 
     ''' <summary>Builds the empty tables the stand-in answers with. A column is "Name" or "Name:Type".</summary>
-    Public Class Tables
+    Friend Class Tables
 
         Public Shared Function Create(ParamArray columns As String()) As DataTable
             Dim dt As New DataTable
@@ -41,26 +45,38 @@ Namespace ISH.BLL
 
 #Region "Layouts and Bereich settings"
 
-        ''' <summary>The stored edit layout: the plainest form with the order's title, save and cancel, and its positions.</summary>
-        Private Const EditLayout As String =
-            "<Grid xmlns=""http://schemas.microsoft.com/winfx/2006/xaml/presentation"" xmlns:local=""clr-namespace:Auftrag.Core;assembly=Auftrag.Core"">" &
-            "<Grid.RowDefinitions><RowDefinition Height=""Auto""/><RowDefinition Height=""*""/><RowDefinition Height=""Auto""/></Grid.RowDefinitions>" &
-            "<TextBox Name=""txtTitelKurz"" Text=""{Binding Auftrag2Edit[Kurztitel]}""/>" &
-            "<local:ucPositionsSubAuftraege Grid.Row=""1""/>" &
-            "<StackPanel Grid.Row=""2"" Orientation=""Horizontal"">" &
-            "<Button Content=""Speichern"" Command=""{Binding CommandSave}""/><Button Content=""Abbrechen"" Command=""{Binding CommandCancel}""/>" &
-            "</StackPanel></Grid>"
+        ''' <summary>A stored edit layout: the order's title, the given part in the middle row, save and cancel.</summary>
+        Private Shared Function EditLayout(namespaces As String, middle As String) As String
+            Return "<Grid xmlns=""http://schemas.microsoft.com/winfx/2006/xaml/presentation"" " & namespaces & ">" &
+                "<Grid.RowDefinitions><RowDefinition Height=""Auto""/><RowDefinition Height=""*""/><RowDefinition Height=""Auto""/></Grid.RowDefinitions>" &
+                "<TextBox Name=""txtTitelKurz"" Text=""{Binding Auftrag2Edit[Kurztitel]}""/>" & middle &
+                "<StackPanel Grid.Row=""2"" Orientation=""Horizontal"">" &
+                "<Button Content=""Speichern"" Command=""{Binding CommandSave}""/><Button Content=""Abbrechen"" Command=""{Binding CommandCancel}""/>" &
+                "</StackPanel></Grid>"
+        End Function
+
+        ''' <summary>The newer form, by Bereich or user: positions and sub-orders in ucPositionsSubAuftraege.</summary>
+        Private Shared ReadOnly BereichLayout As String = EditLayout(
+            "xmlns:local=""clr-namespace:Auftrag.Core;assembly=Auftrag.Core""", "<local:ucPositionsSubAuftraege Grid.Row=""1""/>")
+
+        ''' <summary>The older form, by edit ID: positions and sub-orders in the toolkit's grids dgPos and dgSub.</summary>
+        Private Shared ReadOnly IDLayout As String = EditLayout(
+            "xmlns:x=""http://schemas.microsoft.com/winfx/2006/xaml"" xmlns:wpftk=""clr-namespace:Microsoft.Windows.Controls;assembly=WPFToolkit""",
+            "<UniformGrid Grid.Row=""1"" Columns=""1"">" &
+            "<wpftk:DataGrid x:Name=""dgPos"" ItemsSource=""{Binding SelectionSubPos}""/>" &
+            "<wpftk:DataGrid x:Name=""dgSub"" ItemsSource=""{Binding SelectionSubAuftraege}"" IsReadOnly=""True""/>" &
+            "</UniformGrid>")
 
         Public Shared Function GetEditXaml(ds As ISH.XMLStructure.ISHDataSource, userId As Integer) As String
-            Return EditLayout
+            Return BereichLayout
         End Function
 
         Public Shared Function GetEditXamlByID(ds As ISH.XMLStructure.ISHDataSource, editId As Integer) As String
-            Return EditLayout
+            Return IDLayout
         End Function
 
         Public Shared Function GetEditXamlFromBereich(ds As ISH.XMLStructure.ISHDataSource, bereich As Integer) As String
-            Return EditLayout
+            Return BereichLayout
         End Function
 
         Public Shared Function GetBereich(ds As ISH.XMLStructure.ISHDataSource, typeName As String, assignedKeyType As String, assignedKey As String, rkvId As String, hid As String, groupId As Integer, appSpaceId As Integer) As Integer
@@ -219,9 +235,9 @@ Namespace ISH.BLL
             Return dt.DefaultView(0)
         End Function
 
-        ''' <summary>A new order row with the next ID reserved.</summary>
+        ''' <summary>A new order row of its table, with the next ID reserved.</summary>
         Public Shared Function GetNextAuftrag(ds As ISH.XMLStructure.ISHDataSource, Optional bereich As Object = Nothing, Optional standort As Object = Nothing, Optional kategorie As Object = Nothing, Optional parentId As Object = Nothing) As DataRow
-            Dim row = Tables.Auftraege().NewRow
+            Dim row = Tables.Auftraege().Rows.Add()
             row("ID") = Threading.Interlocked.Increment(m_LastID)
             Dim nummer = NextAuftragsNr(ds)
             row("Auftragsnummer") = nummer
@@ -323,7 +339,7 @@ Namespace ISH.BLL
 #Region "Template positions"
 
         Public Shared Function SelectTemplatePosKatalog(ds As ISH.XMLStructure.ISHDataSource, filter As String) As DataTable
-            Return Tables.Create("KATALOG_UID", "KATALOG_NAME")
+            Return TemplatePosTable()
         End Function
 
         Public Shared Function SelectTemplatePosLastAtTop(ds As ISH.XMLStructure.ISHDataSource, katalog As Object, count As Integer, userId As Integer) As DataTable

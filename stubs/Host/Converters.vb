@@ -1,6 +1,7 @@
 ' Stand-in for the host's value converters (ISH.BLL, with the TORTERIO.BLL names inheriting them).
 ' The host turns keys into display texts from its database; with no database the stand-in hands
-' each value through unchanged.
+' each value through unchanged. LiegBearbeiterConverter answers an empty table of persons.
+' BooleanNotConverter, Halbieren and MinusConverter need no data and give not, half and negative.
 Imports System.Globalization
 Imports System.Windows.Data
 
@@ -76,24 +77,42 @@ Namespace ISH.BLL
         End Function
     End Class
 
+    Public Class BooleanNotConverter
+        Inherits DataValueConverter
+        Public Overrides Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
+            Return Not CBool(value)
+        End Function
+    End Class
+
+    Public Class Halbieren
+        Inherits DataValueConverter
+        Public Overrides Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
+            Return CDbl(value) / 2
+        End Function
+    End Class
+
+    Public Class MinusConverter
+        Inherits DataValueConverter
+        Public Overrides Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object
+            Return -CDbl(value)
+        End Function
+    End Class
+
     Public Class AuftragKommentarCountConverter : Inherits DataValueConverter : End Class
     Public Class AuftragKostensummeConverter : Inherits DataValueConverter : End Class
     Public Class AuftragStatusColorConverter : Inherits DataValueConverter : End Class
     Public Class AuftragToToolTipConverter : Inherits DataValueConverter : End Class
     Public Class BearbeiterConverter : Inherits DataValueConverter : End Class
     Public Class BereichConverter : Inherits DataValueConverter : End Class
-    Public Class BooleanNotConverter : Inherits DataValueConverter : End Class
     Public Class DateStringConverter : Inherits DataValueConverter : End Class
     Public Class DateToColorValueConverter : Inherits DataValueConverter : End Class
     Public Class DienststellenConverter : Inherits DataValueConverter : End Class
     Public Class EmailConverter : Inherits DataValueConverter : End Class
     Public Class FirmaConverter : Inherits DataValueConverter : End Class
     Public Class GenTypNameConverter : Inherits DataValueConverter : End Class
-    Public Class Halbieren : Inherits DataValueConverter : End Class
     Public Class KostenstellenConverter : Inherits DataValueConverter : End Class
     Public Class LiegConverter : Inherits DataValueConverter : End Class
     Public Class LocationToGoogleMapsLinkConverter : Inherits DataValueConverter : End Class
-    Public Class MinusConverter : Inherits DataValueConverter : End Class
     Public Class ObjConverter : Inherits DataValueConverter : End Class
     Public Class PrioritaetConverter : Inherits DataValueConverter : End Class
     Public Class StatusImageConverter : Inherits DataValueConverter : End Class

@@ -1,6 +1,9 @@
-' Stand-in for the host's data source and project (ISH.XMLStructure, TORTERIO.XMLStructure).
-' No database and no SQL run: RunQuery keeps the SQL and parameters it was given and answers with
-' the table a caller handed over in QueryResult, else with an empty table.
+' Stand-in for the host's data source and project, its CAD documents XMLDocument and
+' GraphDocument (ISH.XMLStructure, TORTERIO.XMLStructure), and the drawing's selection
+' ISHHashArrayList (ISH.ISHCollections), object ISHGBase (ISH.ISH2DEngine.ISHGraphObjects) and
+' point ISHPoint (ISH.ISHGeometrics). No database and no SQL run: RunQuery keeps the SQL and
+' parameters it was given and answers with the table a caller handed over in QueryResult, else
+' with an empty table.
 Imports System.Data.Common
 Imports System.Data.SqlClient
 
@@ -109,12 +112,9 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
 End Namespace
 
 Namespace ISH.ISHGeometrics
+    ''' <summary>A point on the host's drawing; the stand-in draws nothing and keeps neither value.</summary>
     Public Class ISHPoint
-        Public Property X As Double
-        Public Property Y As Double
         Public Sub New(x As Double, y As Double)
-            Me.X = x
-            Me.Y = y
         End Sub
     End Class
 End Namespace

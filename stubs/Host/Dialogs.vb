@@ -1,6 +1,7 @@
-' Stand-in for the host's dialogs and report viewer: person picker, reports, documents, invoices,
-' keywords, and the report output helpers. They are plain forms with the members the plug-in calls;
-' no report engine, document server or office program runs here.
+' Stand-in for the host's dialogs and report viewer: person picker (ISH.BLL.Persons,
+' TORTERIO.BLL.Persons), reports (ISH.BLL.LROOE, TORTERIO.BLL.DRARALIO), documents, invoices and
+' keywords (TORTERIO.BLL), and the report output helpers (ISH.BLL.Report). They are plain forms
+' with the members the plug-in calls; no report engine, document server or office program runs here.
 Imports System.Windows.Forms
 
 Namespace ISH.BLL.Persons
@@ -99,12 +100,10 @@ Namespace TORTERIO.BLL.DRARALIO
 
     Public Enum ReportWindowStyle
         NormalWindow
-        ToolWindow
     End Enum
 
     Public Enum EnumReportAusgabe
         Standard
-        Email
     End Enum
 
     Public Class FReports
@@ -122,12 +121,8 @@ End Namespace
 Namespace ISH.BLL.Report
 
     Public Class ExcelReportConfig
-        Public Property Name As String
-        Public Property TemplatePath As String
         Public Property OutPutPath As String = ""
         Public Sub New(name As String, templatePath As String)
-            Me.Name = name
-            Me.TemplatePath = templatePath
         End Sub
     End Class
 
@@ -158,7 +153,6 @@ Namespace TORTERIO.BLL
 
     Public Enum enumSchlagwort
         ATV
-        DOX
     End Enum
 
     Public Class FDoc

@@ -1,5 +1,5 @@
-' Stand-in for the host's DOX framework: view model base, dialog part contract, SQL preparation and
-' the winter-service layer.
+' Stand-in for the host's DOX framework: view model base, dialog part contract and SQL preparation
+' (DOX.Framework.Core), and the winter-service layer (DOX.Framework.Core.ModuleLayers.WI).
 Imports System.ComponentModel
 
 Namespace DOX.Framework.Core

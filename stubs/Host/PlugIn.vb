@@ -1,5 +1,8 @@
-' Stand-in for the host program's plug-in manager, security provider and policy, log, settings
-' service and process-management client. The host is not rebuilt: these answer plainly.
+' Stand-in for the host program's plug-in manager (ISH.PlugInLib, TORTERIO.PlugInLib), user and
+' security provider (ISH.Security, ISHPlugIn, TORTERIOPlugIn), security policy
+' LROOESecurityPolicy (ISH.BLL.LROOE), log and settings service (ISH, TORTERIO), progress window
+' WProgress (TORTERIO), process-management client (TORTERIO.PM.Runtime.ClientInterface) and
+' document server settings DocServer (DocServerLib). The host is not rebuilt: these answer plainly.
 Imports System.Windows.Forms
 
 Namespace ISH.Security

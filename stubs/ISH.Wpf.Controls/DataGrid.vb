@@ -8,7 +8,6 @@ Namespace ISH.Wpf.Controls
 
     ''' <summary>Which part of the grid an edit command acts on (same values as WPF's enum).</summary>
     Public Enum DataGridEditingUnit
-        Cell = 0
         Row = 1
     End Enum
 
@@ -33,31 +32,9 @@ Namespace ISH.Wpf.Controls
         End Property
     End Class
 
-    ''' <summary>Arguments of <see cref="DataGrid.CellEditEnding"/>; Cancel is handed back to WPF.</summary>
+    ''' <summary>Arguments of <see cref="DataGrid.CellEditEnding"/>; its handlers read none of them.</summary>
     Public Class DataGridCellEditEndingEventArgs
         Inherits EventArgs
-
-        Private ReadOnly m_Inner As System.Windows.Controls.DataGridCellEditEndingEventArgs
-
-        Public Sub New(inner As System.Windows.Controls.DataGridCellEditEndingEventArgs)
-            If inner Is Nothing Then Throw New ArgumentNullException(NameOf(inner))
-            m_Inner = inner
-        End Sub
-
-        Public Property Cancel As Boolean
-            Get
-                Return m_Inner.Cancel
-            End Get
-            Set(value As Boolean)
-                m_Inner.Cancel = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Column As DataGridColumn
-            Get
-                Return m_Inner.Column
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -111,7 +88,7 @@ Namespace ISH.Wpf.Controls
 
         Protected Overrides Sub OnCellEditEnding(e As System.Windows.Controls.DataGridCellEditEndingEventArgs)
             MyBase.OnCellEditEnding(e)
-            RaiseEvent CellEditEnding(Me, New DataGridCellEditEndingEventArgs(e))
+            RaiseEvent CellEditEnding(Me, New DataGridCellEditEndingEventArgs)
         End Sub
 
         Protected Overrides Sub OnAutoGeneratingColumn(e As System.Windows.Controls.DataGridAutoGeneratingColumnEventArgs)

@@ -14,7 +14,7 @@ Namespace ISH.Wpf.Common
         End Sub
 
         ''' <summary>A display name stored on a column (attached property).</summary>
-        Public Shared ReadOnly DisplayNameProperty As DependencyProperty =
+        Private Shared ReadOnly DisplayNameProperty As DependencyProperty =
             DependencyProperty.RegisterAttached("DisplayName", GetType(Object), GetType(GridViewColumnHelper), New PropertyMetadata(Nothing))
 
         Public Shared Sub SetDisplayName(column As DataGridColumn, value As Object)

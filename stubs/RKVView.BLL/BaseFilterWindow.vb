@@ -21,10 +21,6 @@ Namespace TORTERIO.BLL
         Private ReadOnly m_ComboBox As ComboBox
         Private ReadOnly m_HiddenColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        Public Sub New()
-            Me.New(Nothing, Nothing, Nothing)
-        End Sub
-
         Public Sub New(itemsSource As DataView, cmb As ComboBox)
             Me.New(itemsSource, cmb, Nothing)
         End Sub

@@ -28,12 +28,8 @@ Namespace TORTERIO.BLL
             RaiseEvent SelectionChanged(Me, e)
         End Sub
 
-        ''' <summary>Opens the internal combo box's drop-down.</summary>
+        ''' <summary>The derived control's search; the base does nothing.</summary>
         Protected Overridable Sub Search_Click()
-            Dim cmb = InternalComboBox
-            If cmb Is Nothing OrElse Not cmb.IsEnabled Then Return
-            cmb.Focus()
-            cmb.IsDropDownOpen = True
         End Sub
 
         Public Property ItemsSource As IEnumerable

@@ -9,7 +9,6 @@ Namespace Microsoft.Windows.Controls
 
     ''' <summary>Which part of the grid an edit command acts on (same values as WPF's enum).</summary>
     Public Enum DataGridEditingUnit
-        Cell = 0
         Row = 1
     End Enum
 

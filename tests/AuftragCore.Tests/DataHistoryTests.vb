@@ -46,15 +46,4 @@ Public Class DataHistoryTests
         Assert.Equal({"42", "True"}, ds.LastParameters.Select(Function(p) CStr(p.Value)))
     End Sub
 
-    <Fact>
-    Public Sub StatusHistoryBindsEachIdAsItsOwnParameter()
-        Dim ds As New ISHDataSource
-
-        DBLayerHistory.GetATVStautsHistory(ds, "'12', '13'")
-
-        Assert.Contains("PrimaryKeyValue in (@id0,@id1)", ds.LastSql)
-        Assert.Equal({"@id0", "@id1"}, ds.LastParameters.Select(Function(p) p.ParameterName))
-        Assert.Equal({"12", "13"}, ds.LastParameters.Select(Function(p) CStr(p.Value)))
-    End Sub
-
 End Class

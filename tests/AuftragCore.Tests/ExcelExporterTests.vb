@@ -13,7 +13,6 @@ Public Class ExcelExporterTests
         Next
         Dim columns As New Dictionary(Of String, String) From {{"Kurztitel", "Titel"}, {"Beginndatum", "Beginn"}}
 
-        Dim app = GetType(Excel.Application)
         ExcelExporter.ExportToExcel(data, columns, If(ds, New ISHDataSource), showHistorie)
         Return Excel.Application.Current.Workbooks(1)
     End Function
@@ -47,6 +46,7 @@ Public Class ExcelExporterTests
 
         Dim book = Export(2, ds, True)
 
+        Assert.Contains("PrimaryKeyValue in (@id0,@id1)", ds.LastSql)
         Assert.Equal({"@id0", "@id1"}, ds.LastParameters.Select(Function(p) p.ParameterName))
         Assert.Equal({"1", "2"}, ds.LastParameters.Select(Function(p) CStr(p.Value)))
         Dim sheet = book.Worksheets(2)
