@@ -446,13 +446,28 @@ Public Partial Class AuftragEdit
 
     End Sub
 
+    ''' <summary>
+    ''' Attaches the grid handlers again after Unloaded removed them. They are removed first, so
+    ''' the first load does not attach them twice.
+    ''' </summary>
     Private Sub AuftragEdit_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-
+        If TypeOf dgPos Is Microsoft.Windows.Controls.DataGrid Then
+            RemoveHandler CType(dgPos, Microsoft.Windows.Controls.DataGrid).PreviewKeyDown, AddressOf dgPos_PreviewKeyDown
+            RemoveHandler CType(dgPos, Microsoft.Windows.Controls.DataGrid).RowEditEnding, AddressOf dgPos_RowEditEnding
+            AddHandler CType(dgPos, Microsoft.Windows.Controls.DataGrid).PreviewKeyDown, AddressOf dgPos_PreviewKeyDown
+            AddHandler CType(dgPos, Microsoft.Windows.Controls.DataGrid).RowEditEnding, AddressOf dgPos_RowEditEnding
+        ElseIf TypeOf dgPos Is ISH.Wpf.Controls.DataGrid Then
+            RemoveHandler CType(dgPos, ISH.Wpf.Controls.DataGrid).PreviewKeyDown, AddressOf dgPos_PreviewKeyDown
+            RemoveHandler CType(dgPos, ISH.Wpf.Controls.DataGrid).RowEditEnding, AddressOf dgPos_RowEditEnding
+            AddHandler CType(dgPos, ISH.Wpf.Controls.DataGrid).PreviewKeyDown, AddressOf dgPos_PreviewKeyDown
+            AddHandler CType(dgPos, ISH.Wpf.Controls.DataGrid).RowEditEnding, AddressOf dgPos_RowEditEnding
+        End If
     End Sub
 
     ''' <summary>
     ''' The form element comes from the shared cache and can outlive this control. Removing the
-    ''' handlers stops a reused grid from calling back into this instance.
+    ''' handlers stops a reused grid from calling back into this instance; Loaded attaches them
+    ''' again.
     ''' </summary>
     Private Sub AuftragEdit_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         If dgPos IsNot Nothing Then

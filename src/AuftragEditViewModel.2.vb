@@ -87,8 +87,8 @@ Partial Public Class AuftragEditViewModel
             Return Not IsDBNull(m_Auftrag2Edit("IsPrinted")) AndAlso CBool(m_Auftrag2Edit("IsPrinted"))
         End Get
         Set(ByVal value As Boolean)
-            m_Auftrag2Edit("IsPrinted") = True
-            OnPropertyChanged("IsPrintedVisibility")
+            m_Auftrag2Edit("IsPrinted") = value
+            OnPropertyChanged("IsPrinted")
         End Set
     End Property
 
@@ -280,7 +280,7 @@ Partial Public Class AuftragEditViewModel
         If (m_Auftrag2Edit IsNot Nothing) Then
             ' Bereich decides which position columns are hidden, so this has to run after
             ' m_Auftrag2Edit is set.
-            Dim bereich As Integer = m_Auftrag2Edit("Bereich")
+            Dim bereich As Integer = TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(m_Auftrag2Edit("Bereich"), 0)
             Dim ColumnPositions As DataTable = FMAuftragsverwaltung.GetPositionColumnToHide(m_DataSource, "ColumnPositions", bereich)
             Me.ColumnPositions = ColumnPositions
         End If
@@ -291,7 +291,7 @@ Partial Public Class AuftragEditViewModel
             Return
         End If
 
-        Dim bereich As Integer = m_Auftrag2Edit("Bereich")
+        Dim bereich As Integer = TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(m_Auftrag2Edit("Bereich"), 0)
 
         ' Kategorien und Status eines Bereiches
         KategorienCache = FMAuftragsverwaltung.GetKategorien(m_DataSource, bereich).DefaultView
@@ -460,7 +460,7 @@ Partial Public Class AuftragEditViewModel
                     ' plus one. Entries that are not numbers are ignored. For example, rows
                     ' "3", " 7 " and "A1" give 8, and an empty table gives 1.
                     For Each comp In m_SelectionSubPosTable.Rows
-                        If comp IsNot row AndAlso Not IsDBNull(comp("Auftragsnummer")) AndAlso comp("Auftragsnummer") IsNot Nothing Then
+                        If comp IsNot row AndAlso comp.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(comp("Auftragsnummer")) AndAlso comp("Auftragsnummer") IsNot Nothing Then
                             ' Hole aktuelle Nummer
                             Dim am As Integer = 0
                             If Integer.TryParse(comp("Auftragsnummer").ToString().Trim(), am) Then

@@ -92,7 +92,7 @@ Partial Public Class AuftragEditViewModel
 
             ' This area setting chooses the output. If set, only per-trade sums are shown;
             ' otherwise per-type sums and per-type costs.
-            If FMAuftragsverwaltung.GetBereichAssignSetting(m_DataSource, "PosKostSum", Auftrag2Edit("Bereich")) Then
+            If FMAuftragsverwaltung.GetBereichAssignSetting(m_DataSource, "PosKostSum", TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(Auftrag2Edit("Bereich"), 0)) Then
 
                 ' GEWERK
 
@@ -154,7 +154,7 @@ Partial Public Class AuftragEditViewModel
                     Dim TypText As String = If(TypenDictionary.ContainsKey(TypId), TypenDictionary(TypId), "Unbekannter Typ")
                     PosSumText &= TypText & ": " & item.Value & " €" & ", "
                     ' set additional data sum before save
-                    AdditionalData.SumKosten = item.Value
+                    AdditionalData.SumKosten = auftragSums.Values.Sum()
                 Next
             End If
 
@@ -197,8 +197,8 @@ Partial Public Class AuftragEditViewModel
                     For Each column As DataColumn In m_Auftrag2Edit.Row.Table.Columns
                         ' Values are compared as text, Current against Original. A row edited back
                         ' to its first values is not dirty, even though its RowState stays
-                        ' Modified.
-                        If Not m_Auftrag2Edit.Row(column, DataRowVersion.Current).ToString() = m_Auftrag2Edit.Row(column, DataRowVersion.Original).ToString() Then
+                        ' Modified. An added row has no Original version and is always dirty.
+                        If Not m_Auftrag2Edit.Row.HasVersion(DataRowVersion.Original) OrElse Not m_Auftrag2Edit.Row(column, DataRowVersion.Current).ToString() = m_Auftrag2Edit.Row(column, DataRowVersion.Original).ToString() Then
                             IsDirty = True
                             Exit For
                         End If
@@ -231,22 +231,25 @@ Partial Public Class AuftragEditViewModel
 
             ' The flag stops re-entry. If a CanExecute handler leads back here while the commands
             ' are being raised, the nested call does not raise them again.
+            ' The flag is cleared in Finally, so a throwing handler cannot leave it set.
             If Not m_CanExecuteChangedRaised Then
                 m_CanExecuteChangedRaised = True
+                Try
+                    CommandSave.RaiseCanExecuteChanged()
+                    CommandSaveOnly.RaiseCanExecuteChanged()
 
-                CommandSave.RaiseCanExecuteChanged()
-                CommandSaveOnly.RaiseCanExecuteChanged()
+                    CommandPrint.RaiseCanExecuteChanged()
+                    CommandDocuments.RaiseCanExecuteChanged()
 
-                CommandPrint.RaiseCanExecuteChanged()
-                CommandDocuments.RaiseCanExecuteChanged()
-
-                CommandTestSave.RaiseCanExecuteChanged()
-                CommandInsertTemplatePos.RaiseCanExecuteChanged()
-                m_CanExecuteChangedRaised = False
+                    CommandTestSave.RaiseCanExecuteChanged()
+                    CommandInsertTemplatePos.RaiseCanExecuteChanged()
+                Finally
+                    m_CanExecuteChangedRaised = False
+                End Try
             End If
 
         Catch ex As Exception
-
+            TORTERIO.LogHandler.LogError(GetType(AuftragEditViewModel), "Fehler beim Aktualisieren der Befehle.", ex)
         End Try
 
     End Sub

@@ -353,7 +353,7 @@ Partial Public Class AuftragEditViewModel
             TORTERIO.LogHandler.ShowError(GetType(AuftragEditViewModel), "Fehler beim Speichern des Auftrags!", ex)
             ' On error the editor is closed with an empty parameter, so it is not treated as
             ' saved.
-            RaiseEvent SavingError(CInt(m_Auftrag2Edit("ID")))
+            RaiseEvent SavingError(TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(m_Auftrag2Edit("ID"), 0))
 
             ' Laut TFS17875 und Protokoll-Beschluß vom 02.01.2024 soll sichergestellt sein, dass
             ' nach dem Speichern eines Auftrages das Edit-Formular geschlossen wird.
@@ -389,7 +389,7 @@ Partial Public Class AuftragEditViewModel
 
         Catch ex As Exception
             TORTERIO.LogHandler.ShowError(GetType(AuftragEditViewModel), "Fehler beim Speichern des Auftrags!", ex)
-            RaiseEvent SavingError(CInt(m_Auftrag2Edit("ID")))
+            RaiseEvent SavingError(TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(m_Auftrag2Edit("ID"), 0))
             m_CommandCancel.Execute(String.Empty)
         End Try
     End Sub

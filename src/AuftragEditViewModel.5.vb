@@ -65,8 +65,8 @@ Partial Public Class AuftragEditViewModel
             newAuftragID = FMAuftragsverwaltung.SaveAuftrag(m_DataSource, Auftrag2Edit.Row, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.ID)
             ' This reads the Original version and must run before AcceptChanges below. After
             ' AcceptChanges, current and original Firma are equal and the change would never be
-            ' detected.
-            If Auftrag2Edit("Firma").Equals(Auftrag2Edit.Row("Firma", DataRowVersion.Original)) = False Then
+            ' detected. A new order's added row has no Original version and is skipped.
+            If Auftrag2Edit.Row.HasVersion(DataRowVersion.Original) AndAlso Auftrag2Edit("Firma").Equals(Auftrag2Edit.Row("Firma", DataRowVersion.Original)) = False Then
                 TORTERIO.PM.Runtime.ClientInterface.PMClient.CreateEventAbortExsisting(DataSource, "ATV", "FirmaAenderung", CStr(newAuftragID), Nothing, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.ID)
             End If
             ' A DBNull ID is the only sign here that the order is new. This test must come before

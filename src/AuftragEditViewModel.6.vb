@@ -165,11 +165,17 @@ Partial Public Class AuftragEditViewModel
             Dim updateID As Object
             If Not IsDBNull(rowView.Item("ID")) Then
                 ' If the row is out of date, the sub-orders are reloaded and param is replaced
-                ' by the fresh row with the same ID. The filter assumes ID is numeric.
+                ' by the fresh row with the same ID. The filter assumes ID is numeric. A
+                ' sub-order that is gone after the reload is not opened.
                 If CheckDataChanged(m_DataSource, "ATV_Auftrag", "ID", rowView.Item("ID"), rowView.Item("CHDAT"), rowView.Item("CHUID")) IsNot Nothing Then
                     updateID = rowView.Item("ID")
                     LoadSubAuftraege()
-                    param = New DataView(m_SelectionSubAuftraege.Table, "ID = " & updateID, "", DataViewRowState.CurrentRows).Item(0)
+                    Dim freshView As New DataView(m_SelectionSubAuftraege.Table, "ID = " & updateID, "", DataViewRowState.CurrentRows)
+                    If freshView.Count = 0 Then
+                        m_IsOpeningEdit = False
+                        Return
+                    End If
+                    param = freshView.Item(0)
 
                 End If
             End If
@@ -391,8 +397,8 @@ Partial Public Class AuftragEditViewModel
 
         Dim count As Integer = GetDocumentCount(m_DataSource, id)
 
-        ' A count of 0 is not written, so the column then keeps its previous value.
-        If count > 0 AndAlso Auftrag2Edit.Row.Table.Columns.Contains("DocCount") Then Auftrag2Edit("DocCount") = count
+        ' A count of 0 is written too, so deleting every document clears the shown count.
+        If count >= 0 AndAlso Auftrag2Edit.Row.Table.Columns.Contains("DocCount") Then Auftrag2Edit("DocCount") = count
     End Sub
 
     Private Sub ShowDocuments(id As String, extraIds As IEnumerable(Of String))

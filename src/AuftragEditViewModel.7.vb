@@ -96,11 +96,12 @@ Partial Public Class AuftragEditViewModel
                 drv = DirectCast(param, DataRowView)
             End If
             If Not drv Is Nothing AndAlso Not IsDBNull(drv("ID")) Then
-                Dim rga As New FRechnungsauswahl(m_DataSource, drv("ID"), m_PluginManager) With {.StartPosition = Forms.FormStartPosition.CenterParent,
+                Using rga As New FRechnungsauswahl(m_DataSource, drv("ID"), m_PluginManager) With {.StartPosition = Forms.FormStartPosition.CenterParent,
                                                                                                   .Icon = System.Drawing.Icon.FromHandle(My.Resources.Resources.PlugInIcon.GetHicon)}
-                ' The dialog result is not used; the assignment happens inside the dialog.
-                If rga.ShowDialog() = Forms.DialogResult.OK Then
-                End If
+                    ' The dialog result is not used; the assignment happens inside the dialog.
+                    If rga.ShowDialog() = Forms.DialogResult.OK Then
+                    End If
+                End Using
             Else
                 MsgBox("Diese Position ist noch nicht gespeichert." & vbCrLf & "Speichern Sie den Auftrag, um Rechnungen zuweisen zu können.", MsgBoxStyle.Information)
             End If

@@ -122,6 +122,7 @@ Partial Public Class AuftragEditViewModel
                             stream.Position = 0
                             stream.Read(btArr, 0, btArr.Length)
                             stream.Dispose()
+                            BMP.Dispose()
                             dr("BarcodeImage") = btArr
                         End If
                         ' An empty Kostenstelle leaves BarcodeKosten as DBNull, so no empty
@@ -134,6 +135,7 @@ Partial Public Class AuftragEditViewModel
                             stream.Position = 0
                             stream.Read(btArr, 0, btArr.Length)
                             stream.Dispose()
+                            BMP.Dispose()
                             dr("BarcodeKosten") = btArr
                         End If
                         If e.UpdatedData.Columns.Contains("BarcodeAnlage") AndAlso dr("Anlage").ToString <> String.Empty Then
@@ -144,6 +146,7 @@ Partial Public Class AuftragEditViewModel
                             stream.Position = 0
                             stream.Read(btArr, 0, btArr.Length)
                             stream.Dispose()
+                            BMP.Dispose()
                             dr("BarcodeAnlage") = btArr
                         End If
                     Next
@@ -181,8 +184,9 @@ Partial Public Class AuftragEditViewModel
                         query += "where webplan.END_DATE is null and  auftrag.ID = " & If(IsNumeric(fmAuftragId), CLng(fmAuftragId).ToString(), "NULL") & vbCrLf
                         Dim result = m_DataSource.RunQuery(query)
 
-                        ' Only the first matching plan and room point are used.
-                        If result?.Rows.Count > 0 Then
+                        ' Only the first matching plan and room point are used. A row whose left
+                        ' joins found no plan or room has no picture to add.
+                        If result?.Rows.Count > 0 AndAlso Not IsDBNull(result.Rows.Item(0)("PLAN_ID")) AndAlso Not IsDBNull(result.Rows.Item(0)("X")) Then
                             Dim currRoomPoint As ISHPoint = New ISHPoint(result.Rows.Item(0)("X"), result.Rows.Item(0)("Y"))
 
                             Dim planId As Guid = New Guid(result.Rows.Item(0)("PLAN_ID").ToString())
@@ -245,14 +249,14 @@ Partial Public Class AuftragEditViewModel
 
 #Region "INotifyPropertyChanged"
     ''' <summary>
-    ''' Exceptions thrown by PropertyChanged handlers are swallowed here and never reach the
+    ''' Exceptions thrown by PropertyChanged handlers are logged here and never reach the
     ''' caller.
     ''' </summary>
     Public Sub OnPropertyChanged(ByVal Name As String)
         Try
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(Name))
         Catch ex As Exception
-
+            LogHandler.LogError(GetType(AuftragEditViewModel), "Fehler beim Melden der Änderung von " & Name & ".", ex)
         End Try
     End Sub
 #End Region

@@ -285,9 +285,8 @@ Partial Public Class AuftragEditViewModel
                         End If
                     End If
                 Else
-                    ' This branch handles an order without ID. CInt needs a Bereich value here,
-                    ' because converting DBNull throws.
-                    Dim templateAuftragId As Integer = FMAuftragsverwaltung.GetBereichAssignedKey(m_DataSource, "TemplateAuftragId", "ID", CInt(bereich))
+                    ' This branch handles an order without ID. A missing Bereich is passed as 0.
+                    Dim templateAuftragId As Integer = FMAuftragsverwaltung.GetBereichAssignedKey(m_DataSource, "TemplateAuftragId", "ID", TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(bereich, 0))
                     If templateAuftragId > 0 Then
                         Dim templatePositions As DataTable = FMAuftragsverwaltung.GetPositions(m_DataSource, CStr(templateAuftragId))
                         For Each row As DataRow In templatePositions.Rows
@@ -318,7 +317,7 @@ Partial Public Class AuftragEditViewModel
                 m_SelectionSubPosTable.Columns("StatusNum").DefaultValue = 10
                 m_SelectionSubPosTable.Columns("StatusBem").DefaultValue = "Offen"
                 m_SelectionSubPosTable.Columns("Wert").DefaultValue = 1
-                Dim einheitId As Integer = FMAuftragsverwaltung.GetBereichAssignedKey(m_DataSource, "Default", "Einheit", CInt(bereich))
+                Dim einheitId As Integer = FMAuftragsverwaltung.GetBereichAssignedKey(m_DataSource, "Default", "Einheit", TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(bereich, 0))
                 ' Zero counts as a configured unit. Only a negative key falls back to the first
                 ' unit in the list, and that list must not be empty.
                 If einheitId > -1 Then

@@ -30,6 +30,9 @@ Partial Public Class AuftragMatrixEdit
 
     Private Sub AuftragMatrixEdit_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         Try
+            ' The previous view model's save must no longer reach this control.
+            Dim oldAv As AuftragEditViewModel = TryCast(e.OldValue, AuftragEditViewModel)
+            If oldAv IsNot Nothing Then RemoveHandler oldAv.Saving, AddressOf OnSaving
             Dim av As AuftragEditViewModel = e.NewValue
             If av IsNot Nothing AndAlso av.Auftrag2Edit IsNot Nothing Then
 

@@ -80,6 +80,9 @@ Partial Public Class MultiPersonSelector
 
         SetInternalTextBoxViewTextWrapping()
 
+        ' Unloaded detached the suggestions; loading again restores them for the same record.
+        If m_ItemsSource Is Nothing AndAlso m_AuftragRow IsNot Nothing Then Me.ReloadPersons()
+
     End Sub
 
     Private Sub SetInternalTextBoxViewTextWrapping()
@@ -93,7 +96,8 @@ Partial Public Class MultiPersonSelector
     End Sub
 
     Private Sub MultiPersonSelector_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        ' Detaches from the table so an unloaded control stops reacting to row changes.
+        ' Detaches from the table so an unloaded control stops reacting to row changes. Loaded
+        ' attaches it again.
         If m_ItemsSource IsNot Nothing Then RemoveHandler m_ItemsSource.Table.RowChanged, AddressOf OnItemsRowChanged
         m_ItemsSource = Nothing
     End Sub
@@ -206,7 +210,7 @@ Partial Public Class MultiPersonSelector
         End Set
     End Property
 
-    Public Shared ReadOnly IgnoreLiegenschaftProperty As DependencyProperty = DependencyProperty.Register("IgnoreLiegenschaftProperty", GetType(Boolean), GetType(MultiPersonSelector), New PropertyMetadata(False))
+    Public Shared ReadOnly IgnoreLiegenschaftProperty As DependencyProperty = DependencyProperty.Register("IgnoreLiegenschaft", GetType(Boolean), GetType(MultiPersonSelector), New PropertyMetadata(False))
     Public Property IgnoreLiegenschaft() As Boolean
         Get
             Return GetValue(IgnoreLiegenschaftProperty)
@@ -325,7 +329,7 @@ Partial Public Class MultiPersonSelector
                         End If
                         ' ToTable gives this control its own copy, so checking rows never changes
                         ' the shared cached view that other instances read.
-                        m_ItemsSource = historieDic(bereichID)(standortShort).ToTable.DefaultView
+                        m_ItemsSource = historieDic(bereichID)(standortShort)?.ToTable.DefaultView
                     ElseIf singleLiegs IsNot Nothing AndAlso singleLiegs.Count > 0 Then
                         Dim singleLiegTab As DataTable = Nothing
                         Dim missingLiegs As New List(Of String)
@@ -338,7 +342,7 @@ Partial Public Class MultiPersonSelector
                             Me.LoadPersons(bereichID, missingLiegs)
                         End If
                         For Each liegID As String In singleLiegs
-                            If historieDic.ContainsKey(bereichID) AndAlso historieDic(bereichID).ContainsKey(liegID) Then
+                            If historieDic.ContainsKey(bereichID) AndAlso historieDic(bereichID).ContainsKey(liegID) AndAlso historieDic(bereichID)(liegID) IsNot Nothing Then
                                 If singleLiegTab Is Nothing Then
                                     singleLiegTab = historieDic(bereichID)(liegID).ToTable
                                 Else
@@ -564,7 +568,8 @@ Partial Public Class MultiPersonSelector
         If m_ItemsSource IsNot Nothing Then
             m_EnableEvents = False
             For Each drv As DataRowView In m_ItemsSource
-                drv("IsChecked") = PNRs.Contains(drv("PNR").ToString & ";")
+                ' A separator is added, so the last PNR matches without a trailing ";" too.
+                drv("IsChecked") = (PNRs & ";").Contains(drv("PNR").ToString & ";")
                 If m_FIPASelectedPersons.Contains(drv("PNR")) Then
                     m_FIPASelectedPersons.Remove(drv("PNR"))
                 End If
@@ -585,9 +590,9 @@ Partial Public Class MultiPersonSelector
                 liegID = String.Empty
             End If
 
-            Dim historieDic As Dictionary(Of Integer, Dictionary(Of String, DataView)) = Me.GetHistorieCache
-            ' Removes the whole Bereich entry from the shared cache, so every instance re-queries
-            ' that Bereich the next time it loads.
+            Dim historieDic As Dictionary(Of Integer, Dictionary(Of String, DataView)) = If(Me.GetHistory, Me.GetHistorieCache, m_Bearbeiter)
+            ' Removes the whole Bereich entry from the shared cache that ReloadPersons reads, so
+            ' every instance re-queries that Bereich the next time it loads.
             If historieDic IsNot Nothing AndAlso historieDic.ContainsKey(bereichID) Then historieDic.Remove(bereichID)
 
             Me.ReloadPersons()

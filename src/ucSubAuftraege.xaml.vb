@@ -79,8 +79,8 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
                     ' Reihenfolge
                     ' Enabled
                     Dim rn As Integer = 0
-                    ' Each configuration row's position rn becomes the display index of its
-                    ' matching column, so the row order in columns_dt sets the column order.
+                    ' Each matched configuration row's position rn becomes the display index of
+                    ' its column, so the row order in columns_dt sets the column order.
                     For Each col As DataRow In columns_dt.Rows
 
                         ' Stored in lower case, so the hide loop below matches names
@@ -100,6 +100,7 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
 
                                 ' Reihenfolge der Spalten ändern
                                 listgrid.Columns.Move(cn, rn)
+                                rn += 1
                                 ' Leaving right after Move keeps this loop from stepping on
                                 ' through a collection that has just been reordered.
                                 Exit For
@@ -107,9 +108,8 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
                             cn += 1
                         Next
 
-                        ' rn advances even when no grid column matched, so later columns land one
-                        ' index further on.
-                        rn += 1
+                        ' rn advances only when a grid column matched, so it never passes the
+                        ' column count.
                     Next
 
                     ' Alle Spalten die nicht definiert wurden, auf Invisible setzen

@@ -394,6 +394,8 @@ Public Class ucTemplatePosListTree
                                 Else
                                     MsgBox("Diese Vorlage kann nicht in einen anderen Katalog versetzt werden.", MsgBoxStyle.Information)
                                 End If
+                            Else
+                                MsgBox("Eine Vorlage mit unterliegenden Vorlagen kann nicht verschoben werden.", MsgBoxStyle.Information)
                             End If
                         End If
                     ElseIf droppedTreeItm.IsKatalog Then 'Catalog cannot be dragdroped
@@ -405,7 +407,8 @@ Public Class ucTemplatePosListTree
             End If
             ViewModel.m_AcceptChanges = True
         Catch ex As Exception
-            MsgBox("Fehler beim Drag&Drop!", MsgBoxStyle.Information)
+            ViewModel.m_AcceptChanges = True
+            ISH.LogHandler.ShowError(GetType(ucTemplatePosListTree), "Fehler beim Drag&Drop!", ex)
         End Try
 
     End Sub

@@ -59,11 +59,12 @@ Public Class ucTemplatePosSelector
             End If
 
             ' Shown through DisplayMemberPath and searched by the RowFilter in KeyUp, so the
-            ' column name must match. An empty table leaves the previous catalogue's templates
-            ' listed.
+            ' column name must match. An empty table clears the previous catalogue's templates.
             dt.Columns.Add("DisplayName", GetType(String), "POS_NR_GES + ' ' + TEXT1")
 
             Me.cmbTemplate.ItemsSource = dt.DefaultView
+        Else
+            Me.cmbTemplate.ItemsSource = Nothing
         End If
     End Sub
 
