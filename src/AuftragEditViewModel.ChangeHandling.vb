@@ -369,13 +369,13 @@ Partial Public Class AuftragEditViewModel
     ''' </summary>
     Private Sub GetNames(dt As DataTable)
         dt.Columns.Add("Name")
-        Dim cnverter = New PNRNameConverter()
+        Dim converter = New PNRNameConverter()
 
         If dt.Rows.Count > 0 Then
 
 
             For Each drow As DataRow In dt.Rows
-                drow("Name") = cnverter.Convert(drow("PNR"), GetType(String), Nothing, System.Globalization.CultureInfo.CurrentCulture)
+                drow("Name") = converter.Convert(drow("PNR"), GetType(String), Nothing, System.Globalization.CultureInfo.CurrentCulture)
             Next
 
         End If

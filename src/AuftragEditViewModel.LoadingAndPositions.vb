@@ -94,7 +94,7 @@ Partial Public Class AuftragEditViewModel
 
     Public Property SelectedItem() As Object
         Get
-            Return CType(m_SelectedItem, DataRowView)
+            Return m_SelectedItem
         End Get
         Set(ByVal value As Object)
             ' Any value that is not a DataRowView clears the selection.
@@ -281,8 +281,7 @@ Partial Public Class AuftragEditViewModel
             ' Bereich decides which position columns are hidden, so this has to run after
             ' m_Auftrag2Edit is set.
             Dim bereich As Integer = TORTERIO.BLL.FMCommon.CheckDBNull(Of Integer)(m_Auftrag2Edit("Bereich"), 0)
-            Dim ColumnPositions As DataTable = FMAuftragsverwaltung.GetPositionColumnToHide(m_DataSource, "ColumnPositions", bereich)
-            Me.ColumnPositions = ColumnPositions
+            ColumnPositions = FMAuftragsverwaltung.GetPositionColumnToHide(m_DataSource, "ColumnPositions", bereich)
         End If
     End Sub
 
@@ -369,8 +368,7 @@ Partial Public Class AuftragEditViewModel
 
     Private Function GetSummeVorschau() As Double
 
-        Dim Summe As String = "0"
-        Return Summe
+        Return 0
 
     End Function
 

@@ -171,8 +171,8 @@ Partial Public Class AuftragEditViewModel
     End Property
     Private Sub OnGoToMangel(param As String)
         Try
-            Dim laiuid As Integer = FMAuftragsverwaltung.GetMangelUidFromAuftrag(m_DataSource, m_Auftrag2Edit("ID"))
-            PlugInManager.PluginSwitch.SwitchPluginBaudokumentationMangel(laiuid)
+            Dim mangelUid As Integer = FMAuftragsverwaltung.GetMangelUidFromAuftrag(m_DataSource, m_Auftrag2Edit("ID"))
+            PlugInManager.PluginSwitch.SwitchPluginBaudokumentationMangel(mangelUid)
 
         Catch ex As Exception
             LogHandler.ShowError(GetType(AuftragEditViewModel), "Fehler beim Wechslen zum Mangel!", ex)
@@ -284,12 +284,12 @@ Partial Public Class AuftragEditViewModel
 
 
         Try
-            Dim tps As New FSelectTemplatePosTree(m_DataSource, True)
+            Dim templateSelector As New FSelectTemplatePosTree(m_DataSource, True)
 
-            If tps.ShowDialog() Then
-                Dim temp = tps.ViewModel.SelectedTemplatePos
-                If Not temp Is Nothing Then
-                    For Each drv As DataRowView In temp
+            If templateSelector.ShowDialog() Then
+                Dim selectedTemplates = templateSelector.ViewModel.SelectedTemplatePos
+                If Not selectedTemplates Is Nothing Then
+                    For Each drv As DataRowView In selectedTemplates
 
                         'nur position öffnen!!!
                         If drv("IsElement") Then
@@ -375,13 +375,13 @@ Partial Public Class AuftragEditViewModel
     Private Sub CloseAllReportWindows()
         '// close all reports windows
         Try
-            For Each form_NFB As FReports In m_ReportWindows.Values
+            For Each reportWindow As FReports In m_ReportWindows.Values
                 ' The IGNORE tag makes ReportFormClosing leave the dictionary alone, so
                 ' closing a form does not change m_ReportWindows while this loop enumerates
                 ' its Values. The entries are removed in one step by Clear below.
-                form_NFB.Tag = "IGNORE"
-                form_NFB.Close()
-                form_NFB.Dispose()
+                reportWindow.Tag = "IGNORE"
+                reportWindow.Close()
+                reportWindow.Dispose()
             Next
             m_ReportWindows.Clear()
         Catch ex As Exception
@@ -396,10 +396,10 @@ Partial Public Class AuftragEditViewModel
         ' order is loaded. Its selection is cleared and its object list is reset to the fixed
         ' single entry.
         Dim currentKey As String = GetCurrentIds()
-        For Each form_NFB In m_ReportWindows.Values
-            form_NFB.SelectedObjects = emptyStr
-            form_NFB.ObjectList = objectId
-            form_NFB.SQLParameters("@aufids") = currentKey
+        For Each reportWindow In m_ReportWindows.Values
+            reportWindow.SelectedObjects = emptyStr
+            reportWindow.ObjectList = objectId
+            reportWindow.SQLParameters("@aufids") = currentKey
 
         Next
     End Sub
@@ -410,24 +410,24 @@ Partial Public Class AuftragEditViewModel
         Dim width As Integer = CInt(CDbl(screen.WorkingArea.Width) / m_ReportWindows.Count)
         Dim counter As Integer = 0
 
-        Dim form_NFB As Forms.Form
-        For Each form_NFB In m_ReportWindows.Values
-            form_NFB.WindowState = Forms.FormWindowState.Normal
-            form_NFB.Location = New Drawing.Point(width * counter, 0)
-            form_NFB.Size = New System.Drawing.Size(width, screen.WorkingArea.Height)
+        Dim reportWindow As Forms.Form
+        For Each reportWindow In m_ReportWindows.Values
+            reportWindow.WindowState = Forms.FormWindowState.Normal
+            reportWindow.Location = New Drawing.Point(width * counter, 0)
+            reportWindow.Size = New System.Drawing.Size(width, screen.WorkingArea.Height)
             counter += 1
         Next
     End Sub
 
     Private Sub MinimizeWindows(ByVal sender As Object, ByVal e As System.EventArgs)
-        For Each form_NFB As Forms.Form In m_ReportWindows.Values
-            form_NFB.WindowState = Forms.FormWindowState.Minimized
+        For Each reportWindow As Forms.Form In m_ReportWindows.Values
+            reportWindow.WindowState = Forms.FormWindowState.Minimized
         Next
     End Sub
 
     Private Sub RestoreWindows(ByVal sender As Object, ByVal e As System.EventArgs)
-        For Each form_NFB As Forms.Form In m_ReportWindows.Values
-            form_NFB.WindowState = Forms.FormWindowState.Normal
+        For Each reportWindow As Forms.Form In m_ReportWindows.Values
+            reportWindow.WindowState = Forms.FormWindowState.Normal
         Next
     End Sub
 

@@ -40,9 +40,9 @@ Partial Public Class AuftragEditViewModel
                 ' Only an order already stored has an ID to check. A non-Nothing result means
                 ' someone else changed the row since it was loaded. Answering No returns before
                 ' any transaction is opened, so nothing needs rolling back.
-                Dim ret1 As FMCommon.CheckDataChangedResult = TORTERIO.BLL.FMCommon.CheckDataChanged(m_DataSource, "ATV_Auftrag", "ID", Auftrag2Edit("ID"), Auftrag2Edit("CHDAT"), Auftrag2Edit("CHUID"))
-                If Not ret1 Is Nothing Then
-                    If MsgBox(String.Format("Der Auftrag wurde am {0} von {1} geändert, wollen Sie ihn überschreiben?", ret1.chDAT.ToString("dd.MM.yyyy HH:mm:ss"), ret1.UserName), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Speichern...") = MsgBoxResult.No Then Return
+                Dim changedResult As FMCommon.CheckDataChangedResult = TORTERIO.BLL.FMCommon.CheckDataChanged(m_DataSource, "ATV_Auftrag", "ID", Auftrag2Edit("ID"), Auftrag2Edit("CHDAT"), Auftrag2Edit("CHUID"))
+                If Not changedResult Is Nothing Then
+                    If MsgBox(String.Format("Der Auftrag wurde am {0} von {1} geändert, wollen Sie ihn überschreiben?", changedResult.chDAT.ToString("dd.MM.yyyy HH:mm:ss"), changedResult.UserName), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Speichern...") = MsgBoxResult.No Then Return
                 End If
             End If
 
@@ -106,9 +106,6 @@ Partial Public Class AuftragEditViewModel
                 End If
                 If rowSubPosMassnahmen("Schlagwoerter").ToString = "" Then
                     Dim NewAuftrag As DataRow = TORTERIO.BLL.FMAuftragsverwaltung.GetNextAuftrag(m_DataSource)
-                    Dim nextAuftragID As String = NewAuftrag("ID").ToString
-                    Dim NewAuftragJahr As String = NewAuftrag("Auftragsnummer_Jahr").ToString
-                    Dim NewAuftragNummer As String = NewAuftrag("Auftragsnummer_Nummer").ToString
 
                     ' The follow-up order is due on the measure's Beginndatum and goes to the
                     ' measure's Auftraggeber as Bearbeiter.
@@ -341,11 +338,11 @@ Partial Public Class AuftragEditViewModel
 
         Dim start As Boolean = False
         ' The CanExecute state was refreshed just above, so this reflects current input.
-        Dim v2Save As Boolean = m_CommandSave.CanExecute(Nothing)
+        Dim canSave As Boolean = m_CommandSave.CanExecute(Nothing)
 
         ' Dirty and savable: print only after the user agrees to save. Dirty and unsavable: error,
         ' no print. If the user answers No, nothing is printed.
-        If IsDirty AndAlso v2Save AndAlso MsgBox("Der Auftrag muss gespeichert werden, bevor er gedruckt werden kann." & vbNewLine & _
+        If IsDirty AndAlso canSave AndAlso MsgBox("Der Auftrag muss gespeichert werden, bevor er gedruckt werden kann." & vbNewLine & _
             "Möchten sie ihn speichern?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Drucken...") = MsgBoxResult.Yes Then
             start = True
             m_CommandSave.Execute("Print")
@@ -364,8 +361,8 @@ Partial Public Class AuftragEditViewModel
                 ' Without current IDs no report window is opened.
                 If ids <> String.Empty Then
 
-                    Dim PMData As String = PlugInManager.ReportsPath
-                    Dim reportViewer As FReports = New FReports(PMData, "ATV", customerIDs, m_DataSource.Connection, abgleich, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.Name, ReportWindowStyle.NormalWindow, EnumReportAusgabe.Standard)
+                    Dim reportsPath As String = PlugInManager.ReportsPath
+                    Dim reportViewer As FReports = New FReports(reportsPath, "ATV", customerIDs, m_DataSource.Connection, abgleich, TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.Name, ReportWindowStyle.NormalWindow, EnumReportAusgabe.Standard)
                     reportViewer.Filter = FReports.FilterScope.ProtokollService
                     AddHandler reportViewer.FormClosing, AddressOf ReportFormClosing
                     AddHandler reportViewer.ArrangeReportWindows, AddressOf ArrangeReportWindows

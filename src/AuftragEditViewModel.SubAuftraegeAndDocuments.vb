@@ -21,7 +21,7 @@ Partial Public Class AuftragEditViewModel
         row_subauftrag("ParentID") = Auftrag2Edit("ID")
         row_subauftrag("Kurztitel") = "Subauftrag"
 
-        row_subauftrag("StatusNum") = CInt(10S)
+        row_subauftrag("StatusNum") = 10
         row_subauftrag("Bereich") = Auftrag2Edit("Bereich")
         row_subauftrag("Auftraggeber") = Auftrag2Edit("Auftraggeber")
 
@@ -38,13 +38,13 @@ Partial Public Class AuftragEditViewModel
         ' Without a sub-order list, the new row is neither filled from the parent, saved nor
         ' opened.
         If SelectionSubAuftraege IsNot Nothing Then
-            Dim rowDummy As DataRow
-            rowDummy = SelectionSubAuftraege.Table.NewRow
+            Dim subAuftragListRow As DataRow
+            subAuftragListRow = SelectionSubAuftraege.Table.NewRow
 
             ' Only columns present in both tables are copied.
             For Each col As DataColumn In row_subauftrag.Table.Columns
                 If SelectionSubAuftraege.Table.Columns.Contains(col.ColumnName) Then
-                    rowDummy(col.ColumnName) = row_subauftrag.Item(col.ColumnName)
+                    subAuftragListRow(col.ColumnName) = row_subauftrag.Item(col.ColumnName)
                 End If
             Next
             Dim copyColumns = CopyValuesToSubAuftrag(DataSource, CInt(Auftrag2Edit("Bereich")))
@@ -59,7 +59,7 @@ Partial Public Class AuftragEditViewModel
                         ' matches lowercase entries.
                         If Not m_NotCopyColumns.Contains(col.ColumnName.ToLower) Then
                             If SelectionSubAuftraege.Table.Columns.Contains(col.ColumnName) Then
-                                rowDummy(col.ColumnName) = Auftrag2Edit(col.ColumnName)
+                                subAuftragListRow(col.ColumnName) = Auftrag2Edit(col.ColumnName)
                             End If
                         End If
                     Next
@@ -67,7 +67,7 @@ Partial Public Class AuftragEditViewModel
                     For Each col As String In copyColumns.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
                         If Not m_NotCopyColumns.Contains(col.ToLower) Then
                             If SelectionSubAuftraege.Table.Columns.Contains(col) AndAlso Auftrag2Edit.Row.Table.Columns.Contains(col) Then
-                                rowDummy(col) = Auftrag2Edit(col)
+                                subAuftragListRow(col) = Auftrag2Edit(col)
                             End If
                         End If
                     Next
@@ -75,19 +75,19 @@ Partial Public Class AuftragEditViewModel
 
                 ' This is a substring test on the lowercased list, so any listed name that
                 ' contains "_assignedhid" also triggers the assignment. It uses the
-                ' sub-order's ID that was copied into rowDummy above.
+                ' sub-order's ID that was copied into subAuftragListRow above.
                 If copyColumns = String.Empty OrElse copyColumns.ToLower.Contains("_AssignedHID".ToLower) Then
                     If Auftrag2Edit.Row.Table.Columns.Contains("_AssignedHID") AndAlso Auftrag2Edit("_AssignedHID").ToString <> String.Empty Then
-                        AssignHID(DataSource, CInt(rowDummy("ID")), CStr(Auftrag2Edit("_AssignedHID")), "", "")
+                        AssignHID(DataSource, CInt(subAuftragListRow("ID")), CStr(Auftrag2Edit("_AssignedHID")), "", "")
                     End If
                 End If
             End If
 
-            SelectionSubAuftraege.Table.Rows.Add(rowDummy)
+            SelectionSubAuftraege.Table.Rows.Add(subAuftragListRow)
             SelectionSubAuftraege.Table.AcceptChanges()
             Dim rowView_subauftrag As DataRowView = SelectionSubAuftraege.Item(SelectionSubAuftraege.Count - 1)
 
-            SaveAuftrag(DataSource, rowDummy, DRARALIOSecurityProvider.CurrentUser.ID)
+            SaveAuftrag(DataSource, subAuftragListRow, DRARALIOSecurityProvider.CurrentUser.ID)
             ' The new sub-order is opened in the editor straight after saving.
             OnEditSubAuftrag(rowView_subauftrag)
         End If
@@ -135,16 +135,16 @@ Partial Public Class AuftragEditViewModel
     Private Sub OnShowPosDocuments(param As Object)
 
         Dim rowView As DataRowView = TryCast(param, DataRowView)
-        Dim postationId As String = $"{Auftrag2Edit?("Auftragsnummer")}_{rowView?("ID")}"
+        Dim positionId As String = $"{Auftrag2Edit?("Auftragsnummer")}_{rowView?("ID")}"
         ' The ID is "Auftragsnummer_ID", for example "A-100_17". If either part is null it is
         ' empty, which gives "_17" or "A-100_", and the Like pattern rejects it.
-        If Not postationId Like "?*_?*" Then
+        If Not positionId Like "?*_?*" Then
             MessageBox.Show("Es können keine Dokumente zu dieser Position angezeigt werden. Wurde der Auftrag gespeichert?", "Fehler", MessageBoxButton.OK, MessageBoxImage.Error)
             Return
         End If
-        ShowDocuments(postationId, New String() {rowView?("ID").ToString})
+        ShowDocuments(positionId, New String() {rowView?("ID").ToString})
         ' The document count is refreshed after the modal document form closes.
-        rowView("doccount") = GetDocumentCount(m_DataSource, postationId, rowView?("ID").ToString)
+        rowView("doccount") = GetDocumentCount(m_DataSource, positionId, rowView?("ID").ToString)
     End Sub
 
     Private Function OnCanShowPosDocuments(param As Object) As Boolean
@@ -261,30 +261,29 @@ Partial Public Class AuftragEditViewModel
                     progress.Text = String.Format("Subauftrag {0}/{1} validiert...", i, rowViews.Length)
                 End If
                 If TypeOf rowView Is DataRowView Then
-                    Dim rowView2Check As DataRowView = CType(rowView, DataRowView)
                     Dim level = GetLevelFromSubAuftrag(m_DataSource, CInt(rowView("ID")))
 
                     ' The columns to validate depend on the Bereich, the sub-order's level and
                     ' the target status in param.
                     validateCols = GetBereichAssignValidateColumns(m_DataSource, CType(rowView("Bereich"), Integer), level, param)
-                    AuftragValidation.ValidateAuftrag(rowView2Check.Row, AdditionalData, validateCols)
-                    If rowView2Check.Row.HasErrors Then
-                        validateMsg &= rowView2Check.Item("Auftragsnummer") & ":" & vbNewLine
-                        Dim errcols = rowView2Check.Row.GetColumnsInError
+                    AuftragValidation.ValidateAuftrag(rowView.Row, AdditionalData, validateCols)
+                    If rowView.Row.HasErrors Then
+                        validateMsg &= rowView.Item("Auftragsnummer") & ":" & vbNewLine
+                        Dim errcols = rowView.Row.GetColumnsInError
                         For Each col As DataColumn In errcols
-                            validateMsg &= rowView2Check.Row.GetColumnError(col) & vbNewLine
+                            validateMsg &= rowView.Row.GetColumnError(col) & vbNewLine
                         Next
                     End If
                     ' Users with GroupLevel above 100 may not change a sub-order that is
                     ' already in a closed state.
-                    If m_SecPolicy.GroupLevel > 100 AndAlso IsClosedState(CType(m_DataSource, TORTERIODataSource), CInt(rowView2Check("StatusNum"))) Then
-                        validateMsg &= rowView2Check.Item("Auftragsnummer") & ": Der Subauftrag ist bereits abgeschlossen." & vbNewLine
+                    If m_SecPolicy.GroupLevel > 100 AndAlso IsClosedState(CType(m_DataSource, TORTERIODataSource), CInt(rowView("StatusNum"))) Then
+                        validateMsg &= rowView.Item("Auftragsnummer") & ": Der Subauftrag ist bereits abgeschlossen." & vbNewLine
                     End If
-                    If Not IsDBNull(rowView2Check.Item("ID")) Then
+                    If Not IsDBNull(rowView.Item("ID")) Then
                         ' A row changed in the database since it was loaded blocks the change
                         ' and triggers a reload after the message.
-                        If CheckDataChanged(m_DataSource, "ATV_Auftrag", "ID", rowView2Check.Item("ID"), rowView2Check.Item("CHDAT"), rowView2Check.Item("CHUID")) IsNot Nothing Then
-                            validateMsg &= rowView2Check.Item("Auftragsnummer") & ": Der Subauftrag ist nicht aktuell." & vbNewLine
+                        If CheckDataChanged(m_DataSource, "ATV_Auftrag", "ID", rowView.Item("ID"), rowView.Item("CHDAT"), rowView.Item("CHUID")) IsNot Nothing Then
+                            validateMsg &= rowView.Item("Auftragsnummer") & ": Der Subauftrag ist nicht aktuell." & vbNewLine
                             refresh = True
                         End If
                     End If
@@ -298,7 +297,7 @@ Partial Public Class AuftragEditViewModel
                     End If
                     Dim rowView As DataRowView = rowViews(i)
                     If TypeOf rowView Is DataRowView Then
-                        With CType(rowView, DataRowView).Row
+                        With rowView.Row
                             .Item("StatusNum") = CInt(param)
                             SaveAuftragIgnorePM(m_DataSource, rowView.Row, DRARALIOSecurityProvider.CurrentUser.ID)
                         End With

@@ -32,13 +32,13 @@ Partial Public Class AuftragEditViewModel
         Try
             If Me.Auftrag2Edit IsNot Nothing Then
 
-                Dim frsFields As New HashSet(Of String)
+                Dim refreshFields As New HashSet(Of String)
 
                 Auftrag2Edit.Row.SetColumnError("StatusNum", Nothing)
-                frsFields.Add("StatusNum")
+                refreshFields.Add("StatusNum")
 
                 Auftrag2Edit.Row.SetColumnError("FirmaPostId", Nothing)
-                frsFields.Add("FirmaPostId")
+                refreshFields.Add("FirmaPostId")
 
                 If IsDBNull(Auftrag2Edit("StatusNum")) Then
                     'bei Null auf Ziel=0 setzen, nur für die Überprüfung notwendig!
@@ -76,7 +76,7 @@ Partial Public Class AuftragEditViewModel
                                 Dim CanClose As Boolean = TORTERIO.BLL.FMAuftragsverwaltung.CheckSubStatusBeforeClose(Me.m_DataSource, Me.Auftrag2Edit("Bereich"))
                                 ' Stops at the first sub-order not in a closed state; one open
                                 ' sub-order is enough to block closing.
-                                If CBool(CanClose) AndAlso Not IsNothing(Me.SelectionSubAuftraege) AndAlso Me.SelectionSubAuftraege.Count > 0 Then
+                                If CanClose AndAlso Not IsNothing(Me.SelectionSubAuftraege) AndAlso Me.SelectionSubAuftraege.Count > 0 Then
                                     For Each row In Me.SelectionSubAuftraege
                                         If Not TORTERIO.BLL.FMAuftragsverwaltung.IsClosedState(Me.m_DataSource, row("StatusNum")) Then
                                             Me.Auftrag2Edit.Row.SetColumnError("StatusNum", "Der Auftrag darf nur abgeschlossen werden, wenn alle Subaufträge abgeschlossen sind.")
@@ -92,7 +92,7 @@ Partial Public Class AuftragEditViewModel
                         If Not IsDBNull(Me.Auftrag2Edit("StatusNum")) Then
                             If TORTERIO.BLL.FMAuftragsverwaltung.IsClosedState(Me.m_DataSource, Me.Auftrag2Edit("StatusNum")) AndAlso Not IsDBNull(Me.Auftrag2Edit("Bereich")) Then
                                 Dim CanClose As Boolean = TORTERIO.BLL.FMAuftragsverwaltung.CheckPosStatusBeforeClose(Me.m_DataSource, Me.Auftrag2Edit("Bereich"))
-                                If CBool(CanClose) AndAlso Not IsNothing(Me.m_SelectionSubPosTable) AndAlso Me.m_SelectionSubPosTable.Rows.Count > 0 Then
+                                If CanClose AndAlso Not IsNothing(Me.m_SelectionSubPosTable) AndAlso Me.m_SelectionSubPosTable.Rows.Count > 0 Then
                                     For Each row In Me.m_SelectionSubPosTable.Rows
                                         If Not TORTERIO.BLL.FMAuftragsverwaltung.IsClosedState(Me.m_DataSource, row("StatusNum")) Then
                                             Me.Auftrag2Edit.Row.SetColumnError("StatusNum", "Der Auftrag darf nur abgeschlossen werden, wenn alle Positionen abgeschlossen sind.")
@@ -127,15 +127,15 @@ Partial Public Class AuftragEditViewModel
                         Auftrag2Edit.BeginEdit()
                         ' Columns in error are written back onto themselves inside
                         ' BeginEdit/EndEdit so the bound controls pick up the newly set error
-                        ' texts; each is removed from frsFields so it is written only once.
+                        ' texts; each is removed from refreshFields so it is written only once.
                         For Each currentColumnInError In Auftrag2Edit.Row.GetColumnsInError()
                             Auftrag2Edit(currentColumnInError.ColumnName) = Auftrag2Edit(currentColumnInError.ColumnName)
-                            frsFields.Remove(currentColumnInError.ColumnName)
+                            refreshFields.Remove(currentColumnInError.ColumnName)
                         Next
                         ' StatusNum and FirmaPostId always had their errors cleared at the start,
                         ' so they are rewritten even when valid, otherwise a cleared error stays
                         ' visible.
-                        For Each currentColumn In frsFields
+                        For Each currentColumn In refreshFields
                             Auftrag2Edit(currentColumn) = Auftrag2Edit(currentColumn)
                         Next
                         Auftrag2Edit.EndEdit()
@@ -242,8 +242,8 @@ Partial Public Class AuftragEditViewModel
 
             For Each r As DataRow In m_FilterAuftragStates.Rows
                 If Not IsDBNull(r("ischecked")) AndAlso r("ischecked") = True Then
-                    Dim bla As Integer = CInt(r("StatusNum"))
-                    result &= "StatusNum = " & bla & " OR "
+                    Dim statusNum As Integer = CInt(r("StatusNum"))
+                    result &= "StatusNum = " & statusNum & " OR "
                 End If
             Next
 

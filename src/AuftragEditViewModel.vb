@@ -74,7 +74,7 @@ Partial Public Class AuftragEditViewModel
 
     Private AdditionalData As New AdditionalAuftragData
 
-    Private m_ColumnPositions As Object
+    Private m_ColumnPositions As DataTable
 
     Private m_FilterAuftragStates As DataTable
 
@@ -95,7 +95,7 @@ Partial Public Class AuftragEditViewModel
 
     Public Property ColumnPositions As DataTable
         Get
-            Return DirectCast(m_ColumnPositions, DataTable)
+            Return m_ColumnPositions
         End Get
         Set(value As DataTable)
             m_ColumnPositions = value
@@ -131,12 +131,12 @@ Partial Public Class AuftragEditViewModel
             Dim bereich As Integer = CInt(If(IsDBNull(m_Auftrag2Edit.Item("bereich")), 0, m_Auftrag2Edit.Item("bereich")))
             ' Only the first six characters of Standort are used, so "123456XY" becomes "123456".
             ' An empty, DBNull or shorter value becomes an empty string.
-            Dim standortWithoutObjeckttypeString As String = If(m_Auftrag2Edit.Item("standort").ToString = String.Empty OrElse m_Auftrag2Edit.Item("standort").ToString.Length < 6, _
+            Dim standortWithoutObjekttyp As String = If(m_Auftrag2Edit.Item("standort").ToString = String.Empty OrElse m_Auftrag2Edit.Item("standort").ToString.Length < 6, _
                                                                 String.Empty, _
                                                                 m_Auftrag2Edit.Item("standort").ToString.Substring(0, 6))
 
             Bearbeiter = FMAuftragsverwaltung.SelectPersonHistory(m_DataSource, "Bearbeiter", _
-                                                                  standortWithoutObjeckttypeString, bereich).DefaultView
+                                                                  standortWithoutObjekttyp, bereich).DefaultView
         End If
     End Sub
 
@@ -336,8 +336,7 @@ Partial Public Class AuftragEditViewModel
                 ' Cleared before the history is built again, so text from the previously edited
                 ' order does not carry over.
                 Auftrag2EditHistoryString = ""
-                Dim historyRow As DataRowView = m_Auftrag2Edit
-                GetAuftrag2EditHistoryString(historyRow, Auftrag2EditHistoryString)
+                GetAuftrag2EditHistoryString(m_Auftrag2Edit, Auftrag2EditHistoryString)
                 If Not IsDBNull(value("Auftragsnummer")) Then
                     Dim docCount As Integer = FMAuftragsverwaltung.GetDocumentCount(m_DataSource, CStr(value("Auftragsnummer")))
                     ' A count of zero, or a table without DocCount, leaves any existing value
