@@ -74,9 +74,9 @@ Public Partial Class AuftragEdit
         m_Edit = System.Windows.Markup.XamlReader.Parse(ISH.BLL.FMAuftragsverwaltung.GetEditXaml(m_DataSource, ISHPlugIn.LROOESecurityProvider.CurrentUser.ID))
         ' FindName returns Object, so an element named dgSub must be a Control, or this assignment
         ' throws.
-        Dim LB As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
-        If LB IsNot Nothing Then
-            LB.Foreground = Brushes.Black
+        Dim subGrid As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
+        If subGrid IsNot Nothing Then
+            subGrid.Foreground = Brushes.Black
         End If
 
         dgPos = CType(m_Edit.FindName("dgPos"), FrameworkElement)
@@ -109,9 +109,9 @@ Public Partial Class AuftragEdit
         Dim BereichID As Integer = ISH.BLL.FMAuftragsverwaltung.GetBereich(m_DataSource, TypeName, AssignedKeyType, AssignedKey, RKVId, HID, GroupId, AppSpaceId)
         ISH.LogHandler.LogDebug(GetType(AuftragEdit), "BereichID: " & BereichID)
         m_Edit = GetEditControl(BereichID, InstanceID, AuftragEditType.Auftrag)
-        Dim LB As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
-        If LB IsNot Nothing Then
-            LB.Foreground = Brushes.Black
+        Dim subGrid As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
+        If subGrid IsNot Nothing Then
+            subGrid.Foreground = Brushes.Black
         End If
 
         dgPos = CType(m_Edit.FindName("dgPos"), FrameworkElement)
@@ -137,9 +137,9 @@ Public Partial Class AuftragEdit
         m_DataSource = ds
 
         m_Edit = GetEditControl(BereichID, InstanceID, EditType)
-        Dim LB As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
-        If LB IsNot Nothing Then
-            LB.Foreground = Brushes.Black
+        Dim subGrid As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
+        If subGrid IsNot Nothing Then
+            subGrid.Foreground = Brushes.Black
         End If
 
         dgPos = CType(m_Edit.FindName("dgPos"), FrameworkElement)
@@ -165,9 +165,9 @@ Public Partial Class AuftragEdit
         m_DataSource = ds
 
         m_Edit = GetEditControlByID(EditID, InstanceID)
-        Dim LB As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
-        If LB IsNot Nothing Then
-            LB.Foreground = Brushes.Black
+        Dim subGrid As System.Windows.Controls.Control = m_Edit.FindName("dgSub")
+        If subGrid IsNot Nothing Then
+            subGrid.Foreground = Brushes.Black
         End If
 
         dgPos = CType(m_Edit.FindName("dgPos"), FrameworkElement)
@@ -191,8 +191,7 @@ Public Partial Class AuftragEdit
         ' The "EditID__" prefix keeps these keys apart from the area-based keys in the other
         ' overload.
         Dim key$ = "EditID__" & EditID & "__" & InstanceID.ToString
-        Dim xaml$ = ""
-        xaml = ISH.BLL.FMAuftragsverwaltung.GetEditXamlByID(m_DataSource, EditID)
+        Dim xaml$ = ISH.BLL.FMAuftragsverwaltung.GetEditXamlByID(m_DataSource, EditID)
         Return GetEditControl(key, xaml)
     End Function
 

@@ -45,9 +45,9 @@ Partial Public Class AuftragMatrixEdit
                 ' so index i always holds an original. Example: 3 rows give i = 0, 2, 4 and end as
                 ' 6 rows.
                 For i = 0 To dtMtxAssigneds.Rows.Count * 2 - 1 Step 2
-                    Dim nr = dtMtxAssigneds.NewRow
-                    nr.ItemArray = dtMtxAssigneds.Rows(i).ItemArray
-                    With nr
+                    Dim copyRow = dtMtxAssigneds.NewRow
+                    copyRow.ItemArray = dtMtxAssigneds.Rows(i).ItemArray
+                    With copyRow
                         ' The "@2" suffix keeps the copy sorted directly under its original and
                         ' gives it its own HID. A stored position then fills only the row whose
                         ' HID matches exactly.
@@ -55,7 +55,7 @@ Partial Public Class AuftragMatrixEdit
                         .Item("HID") = .Item("HID") & "@2"
                         .Item("NUTZUNG_DISPLAYNAME") = ""
                     End With
-                    dtMtxAssigneds.Rows.InsertAt(nr, i + 1)
+                    dtMtxAssigneds.Rows.InsertAt(copyRow, i + 1)
                 Next
                 ' For each hour nn, three columns are added: ZEIT_nn holds the category ID,
                 ' KATTEXT_nn the shown name, and ATVPOSID_nn the position ID. Right("00" & 7, 2)
@@ -141,28 +141,28 @@ Partial Public Class AuftragMatrixEdit
                 Dim mystyle = GetTextColumnStyle(dtKats)
                 ' Index 0 is the Nutzung column. The Gesperrt template column fails the type
                 ' check.
-                For i As Integer = 1 To dgMAtrix.Columns.Count - 1
-                    Dim col = dgMAtrix.Columns(i)
+                For i As Integer = 1 To dgMatrix.Columns.Count - 1
+                    Dim col = dgMatrix.Columns(i)
                     If TypeOf (col) Is DataGridTextColumn Then
                         DirectCast(col, DataGridTextColumn).ElementStyle = mystyle
                     End If
                 Next
 
-                dgMAtrix.ItemsSource = dvMtxAssigneds
+                dgMatrix.ItemsSource = dvMtxAssigneds
                 AddHandler dtMtxAssigneds.RowChanged, New DataRowChangeEventHandler(
                     Sub(s, e2)
                         ' Any cell change stamps CHDAT on the order being edited.
                         av.Auftrag2Edit.Item("CHDAT") = Date.Now
                     End Sub)
             Else
-                dgMAtrix.ItemsSource = Nothing
+                dgMatrix.ItemsSource = Nothing
             End If
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(AuftragMatrixEdit), "Fehler beim laden der Daten." & vbCrLf & ex.Message, ex)
         End Try
     End Sub
     Private Sub OnSetKategorie(param As Object)
-        If dgMAtrix.SelectedCells.Count > 0 Then
+        If dgMatrix.SelectedCells.Count > 0 Then
             Dim av As AuftragEditViewModel
             av = DataContext
             Dim dtKats As DataTable = ISH.BLL.FMAuftragsverwaltung.GetKategorien(av.DataSource, CInt(av.Auftrag2Edit.Item("Bereich")), True)
@@ -174,16 +174,16 @@ Partial Public Class AuftragMatrixEdit
                 End If
             Next
 
-            For Each ju As DataGridCellInfo In dgMAtrix.SelectedCells
+            For Each cellInfo As DataGridCellInfo In dgMatrix.SelectedCells
                 ' DisplayIndex 0 and 1 are the Nutzung and Gesperrt columns, so only hour columns
                 ' are changed. SortMemberPath is KATTEXT_nn, and its last two digits select the
                 ' matching ZEIT_nn.
-                If ju.Column.DisplayIndex > 1 Then
-                    Dim selectedView As DataRowView = ju.Item
+                If cellInfo.Column.DisplayIndex > 1 Then
+                    Dim selectedView As DataRowView = cellInfo.Item
                     ' A Nothing parameter clears both the shown text and the stored ID. Otherwise
                     ' the parameter is a category ID, and dic.Item throws for an unknown one.
-                    selectedView.Item(ju.Column.SortMemberPath) = If(param Is Nothing, DBNull.Value, dic.Item(CInt(param)))
-                    selectedView.Item("ZEIT_" & Right(ju.Column.SortMemberPath, 2)) = If(param Is Nothing, DBNull.Value, param)
+                    selectedView.Item(cellInfo.Column.SortMemberPath) = If(param Is Nothing, DBNull.Value, dic.Item(CInt(param)))
+                    selectedView.Item("ZEIT_" & Right(cellInfo.Column.SortMemberPath, 2)) = If(param Is Nothing, DBNull.Value, param)
 
                 End If
             Next
@@ -193,7 +193,7 @@ Partial Public Class AuftragMatrixEdit
         Dim av As AuftragEditViewModel = Me.DataContext
         If av IsNot Nothing Then
             ISH.BLL.FMAuftragsverwaltung.GetPositions(av.DataSource, av.Auftrag2Edit.Item("ID").ToString())
-            Dim dvMtxAssigneds As DataView = dgMAtrix.ItemsSource
+            Dim dvMtxAssigneds As DataView = dgMatrix.ItemsSource
             Dim currentUserId = PlugInManager.Instance.SecurityProvider.CurrentUser.ID
             ' This walks the filtered view, so rows hidden by ROW_VISIBLE are never saved.
             For Each rdw As DataRowView In dvMtxAssigneds

@@ -71,7 +71,7 @@ Public Class AuftragValidation
 
         ' Each configured key is cast to a Validator, and its configured value is passed to it as
         ' the parameter.
-        Dim rules2call = rules.Select(Function(id) New With {.Validator = CustomValidationRules.Validators(CType(id.Key, CustomValidationRules.Validator)), .Param = id.Value})
+        Dim rulesToCall = rules.Select(Function(configured) New With {.Validator = CustomValidationRules.Validators(CType(configured.Key, CustomValidationRules.Validator)), .Param = configured.Value})
 
         ' Deleted rows are filtered out before the validators run.
         Dim cleanArray = From row In positions Where row.RowState <> DataRowState.Deleted
@@ -84,7 +84,7 @@ Public Class AuftragValidation
             pos = positions.Clone()
         End If
 
-        For Each rule In rules2call
+        For Each rule In rulesToCall
             rule.Validator.Invoke(ds, auftrag, pos, rule.Param)
         Next
 

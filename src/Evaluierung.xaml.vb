@@ -9,7 +9,7 @@ Imports ISH.Wpf.Controls
 ''' </summary>
 Public Class Evaluierung
 
-  Private Sub AuftragMatrixEdit_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+  Private Sub Evaluierung_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
   End Sub
 

@@ -22,12 +22,12 @@ Public Class ExcelExporter
 				arr(1, i + 1) = Columns.Values(i)
 			Next
 			xlSheet.Range("A1:BZ1").Value = arr
-			Dim s As Integer = 2
-			Dim s2 As Integer = 2
-			' Rows go to the sheet in blocks of up to 3000, and e is the last sheet row of the
-			' current block. Row 1 is the header, so 7000 rows fill sheet rows 2–3000, 3001–6000
-			' and 6001–7001.
-			Dim e As Integer = Math.Min(3000, Data.Rows.Count + 1)
+			Dim sheetRow As Integer = 2
+			Dim blockStart As Integer = 2
+			' Rows go to the sheet in blocks of up to 3000, and blockEnd is the last sheet row of
+			' the current block. Row 1 is the header, so 7000 rows fill sheet rows 2–3000,
+			' 3001–6000 and 6001–7001.
+			Dim blockEnd As Integer = Math.Min(3000, Data.Rows.Count + 1)
 			Dim cntDataRow As Integer = 1
 			Dim ids As String = ""
 
@@ -39,9 +39,9 @@ Public Class ExcelExporter
 				End If
 				' At the start of each block, load an array the size of that block, indexed from
 				' 1.
-				If s = s2 Then
+				If sheetRow = blockStart Then
 					cntDataRow = 1
-					arr = xlSheet.Range("A" & s2 & ":BZ" & e).Value
+					arr = xlSheet.Range("A" & blockStart & ":BZ" & blockEnd).Value
 				End If
 				For i As Integer = 0 To Columns.Count - 1 Step 1
 					If Data.Columns(Columns.Keys(i)).DataType Is GetType(System.DateTime) Then
@@ -59,17 +59,17 @@ Public Class ExcelExporter
 				Next
 				' The last row of the block is filled, so write it in one call and move on to the
 				' next block.
-				If s = e Then
-					xlSheet.Range("A" & s2 & ":BZ" & e).Value = arr
-					s2 = e + 1
-					e = Math.Min(e + 3000, Data.Rows.Count + 1)
+				If sheetRow = blockEnd Then
+					xlSheet.Range("A" & blockStart & ":BZ" & blockEnd).Value = arr
+					blockStart = blockEnd + 1
+					blockEnd = Math.Min(blockEnd + 3000, Data.Rows.Count + 1)
 				End If
-				s += 1
+				sheetRow += 1
 				cntDataRow += 1
 			Next
 			ids = ids.TrimEnd(","c)
-			Dim c2 As Object = xlSheet.Range(xlSheet.Cells(1, 1), xlSheet.Cells(1, Columns.Count))
-			With c2
+			Dim headerRange As Object = xlSheet.Range(xlSheet.Cells(1, 1), xlSheet.Cells(1, Columns.Count))
+			With headerRange
 				.Font.Bold = True
 				.HorizontalAlignment = -4108
 				.AutoFilter()
@@ -135,8 +135,8 @@ Public Class ExcelExporter
 				range.Value = arr2
 			End If
 
-			Dim c1 As Object = F_HistorieSheet.Range(F_HistorieSheet.Cells(1, 1), F_HistorieSheet.Cells(1, cols.Count))
-			With c1
+			Dim headerRange As Object = F_HistorieSheet.Range(F_HistorieSheet.Cells(1, 1), F_HistorieSheet.Cells(1, cols.Count))
+			With headerRange
 				.Font.Bold = True
 				.HorizontalAlignment = -4108
 				.AutoFilter()

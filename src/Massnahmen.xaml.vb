@@ -10,7 +10,7 @@ Imports ISH.Wpf.Controls
 Public Class Massnahmen
 
 
-  Private Sub AuftragMatrixEdit_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+  Private Sub Massnahmen_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
   End Sub
 

@@ -352,16 +352,16 @@ Partial Public Class MultiPersonSelector
                         Next
 
                         If singleLiegTab IsNot Nothing Then
-                            Dim clumns As New List(Of String)
+                            Dim columns As New List(Of String)
                             For Each col As DataColumn In singleLiegTab.Columns
                                 If col.ColumnName.ToLower <> "liegid" Then
-                                    clumns.Add(col.ColumnName)
+                                    columns.Add(col.ColumnName)
                                 End If
                             Next
                             ' A person found under several Liegenschaften gives rows that differ
                             ' only in the liegId column. Dropping that column and taking distinct
                             ' rows leaves one row per person.
-                            m_ItemsSource = New DataView(singleLiegTab).ToTable(True, clumns.ToArray).DefaultView
+                            m_ItemsSource = New DataView(singleLiegTab).ToTable(True, columns.ToArray).DefaultView
                             m_ItemsSource.Sort = "Name"
                         Else
                             ' None of the Liegenschaften produced a table, so there are no
@@ -544,12 +544,12 @@ Partial Public Class MultiPersonSelector
 
     Private Sub cmdSelectPersons_Click(sender As Object, e As RoutedEventArgs)
         ' The picker starts with the current PNRs and is limited to MaxNames.
-        Dim PS As New Persons.PersonSelector(m_PNRs, Me.MaxNames, m_ds, ISH.BLL.Persons.Personselector.FormContent.MultipleSelection, ISH.BLL.Persons.Personselector.FormInitialState.Default, ISH.BLL.Persons.Personselector.ExternalActions.NotProjectRelated, Nothing)
-        If PS.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then
-            CheckPersonsAndGetFIPASelectedPersons(PS.PNRs)
+        Dim selector As New Persons.PersonSelector(m_PNRs, Me.MaxNames, m_ds, ISH.BLL.Persons.Personselector.FormContent.MultipleSelection, ISH.BLL.Persons.Personselector.FormInitialState.Default, ISH.BLL.Persons.Personselector.ExternalActions.NotProjectRelated, Nothing)
+        If selector.ShowSelector(Nothing) = System.Windows.Forms.DialogResult.OK Then
+            CheckPersonsAndGetFIPASelectedPersons(selector.PNRs)
             UpdateText()
             ' The picker's own result string is written to the record, not the rebuilt m_PNRs.
-            m_AuftragRow.Item(Me.ColumnName) = PS.PNRs
+            m_AuftragRow.Item(Me.ColumnName) = selector.PNRs
         End If
     End Sub
 
@@ -599,15 +599,15 @@ Partial Public Class MultiPersonSelector
         End If
     End Sub
 
-    Private m_SupressChange As Boolean = False
+    Private m_SuppressChange As Boolean = False
     Private Sub cmbInternal_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        If Not m_SupressChange Then
-            m_SupressChange = True
+        If Not m_SuppressChange Then
+            m_SuppressChange = True
             ' Items are checkboxes, not a selection. Clearing the selection keeps the editable
             ' text showing names, and the flag stops the SelectionChanged raised by this
             ' assignment from re-entering.
             cmbInternal.SelectedItem = Nothing
-            m_SupressChange = False
+            m_SuppressChange = False
 
             ' Runs after the current selection handling is done, so the text set here is the last
             ' one applied.

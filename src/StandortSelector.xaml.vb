@@ -65,8 +65,8 @@ Partial Public Class StandortSelector
             cmbRaeume.ItemsSource = Nothing
             cmbRaeume.IsEnabled = False
         Else
-            Dim rt = FMRKVLayer.GetRoomList(m_ds, cmbObj.SelectedValue, PlugInManager.Instance.SecurityProvider)
-            cmbRaeume.ItemsSource = rt.DefaultView
+            Dim rooms = FMRKVLayer.GetRoomList(m_ds, cmbObj.SelectedValue, PlugInManager.Instance.SecurityProvider)
+            cmbRaeume.ItemsSource = rooms.DefaultView
             cmbRaeume.IsEnabled = True
         End If
 
@@ -76,15 +76,15 @@ Partial Public Class StandortSelector
     Private Sub btnFromPlan_Click(sender As Object, e As RoutedEventArgs) Handles btnFromPlan.Click
 
         Try
-            Dim shos As ISHHashArrayList = XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects
+            Dim selectedObjects As ISHHashArrayList = XMLDocument.XMLDoc.CurrentXMLDoc?.GraphDoc?.SelectedObjects
             Dim msg As String = String.Empty
 
-            ' Exactly one selected object is required. No open plan leaves shos Nothing, so the
-            ' comparison is not True and the message is shown.
-            If shos?.Count = 1 Then
-                Dim gb As ISHGBase = shos(0)
-                If gb.GewerkID = 49 AndAlso gb.RKVId <> String.Empty Then 'Raum im CAD gefunden --> im Dropdown anwählen
-                    SetRkvId(gb.RKVId)
+            ' Exactly one selected object is required. No open plan leaves selectedObjects Nothing,
+            ' so the comparison is not True and the message is shown.
+            If selectedObjects?.Count = 1 Then
+                Dim graphObject As ISHGBase = selectedObjects(0)
+                If graphObject.GewerkID = 49 AndAlso graphObject.RKVId <> String.Empty Then 'Raum im CAD gefunden --> im Dropdown anwählen
+                    SetRkvId(graphObject.RKVId)
                 Else
                     msg = "Aktuelle Auswahl ist kein gültiger Raum"
                 End If
@@ -183,13 +183,13 @@ Partial Public Class StandortSelector
                     Dim rkvid As String = cmbRaeume.SelectedValue
 
                     'Fläche suchen
-                    Dim drwf As Object = PlugInManager.Instance.QueryInformation("rkvid:" & rkvid.Substring(0, 14), "FMS Baum", "Auftragsverwaltung")
+                    Dim drawing As Object = PlugInManager.Instance.QueryInformation("rkvid:" & rkvid.Substring(0, 14), "FMS Baum", "Auftragsverwaltung")
                     ' If no drawing is found, zoom and selection still run against the plan
                     ' already open.
-                    If drwf <> String.Empty Then
+                    If drawing <> String.Empty Then
                         ' The drawing is opened first so that zoom and selection act on the room's
                         ' drawing.
-                        PlugInManager.Instance.OpenDrawingWaitForNew(drwf)
+                        PlugInManager.Instance.OpenDrawingWaitForNew(drawing)
                     End If
 
                     'Raum suchen

@@ -57,8 +57,7 @@ Public Class ucTemplatePosListTree
     Private Sub DgTemplate_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
 
         If Not ViewModel Is Nothing Then
-            Dim DataRowView As Object = dgTemplate.SelectedItem
-            ViewModel.DGSelectionChanged = DataRowView
+            ViewModel.DGSelectionChanged = dgTemplate.SelectedItem
         End If
 
     End Sub
@@ -262,21 +261,21 @@ Public Class ucTemplatePosListTree
 
             If Not droppedTreeItm Is Nothing Then
                 Dim target As MyTreeViewItem = Me.GetItemAtPosition(sender, e.GetPosition(sender))
-                If Not target Is Nothing AndAlso TypeOf target Is MyTreeViewItem Then
+                If Not target Is Nothing Then
                     If droppedTreeItm.IsElement Then 'Only Template can drop
-                        If droppedTreeItm.ItemDataRow("TEMPLATE_POS_UID").ToString <> DirectCast(target, MyTreeViewItem).ItemDataRow("TEMPLATE_POS_UID").ToString Then
+                        If droppedTreeItm.ItemDataRow("TEMPLATE_POS_UID").ToString <> target.ItemDataRow("TEMPLATE_POS_UID").ToString Then
                             If droppedTreeItm.Items.Count = 0 Then 'only "Vorlage" can drop
-                                If droppedTreeItm.ItemDataRow("KATALOG_UID").ToString = DirectCast(target, MyTreeViewItem).ItemDataRow("KATALOG_UID").ToString Then 'Drop in the same catalog
-                                    If MsgBox("Wollen Sie das Item nach " & DirectCast(target, MyTreeViewItem).Text & " verschieben? ", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                                If droppedTreeItm.ItemDataRow("KATALOG_UID").ToString = target.ItemDataRow("KATALOG_UID").ToString Then 'Drop in the same catalog
+                                    If MsgBox("Wollen Sie das Item nach " & target.Text & " verschieben? ", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                         Dim parentNode As MyTreeViewItem = CType(droppedTreeItm.Parent, MyTreeViewItem)
 
                                         ' The new position, dash-separated, is the target's number
                                         ' plus "-" plus the last character of the dragged item's
                                         ' PosNrGes; on a catalogue that character alone. For
                                         ' example, target "2.1" and item "3.4" give "2-1-4".
-                                        Dim result As String = DirectCast(target, MyTreeViewItem).PosNrGes
+                                        Dim result As String = target.PosNrGes
                                         Dim ch As Char = droppedTreeItm.PosNrGes.Chars(droppedTreeItm.PosNrGes.Length - 1)
-                                        result = If(DirectCast(target, MyTreeViewItem).IsKatalog, "", result.Replace(".", "-") & "-") & ch
+                                        result = If(target.IsKatalog, "", result.Replace(".", "-") & "-") & ch
 
                                         Dim same_pos As Boolean = False
                                         Dim cur_last As String = ""
@@ -285,8 +284,8 @@ Public Class ucTemplatePosListTree
                                         ' dashes, so "2-1-4" matches the child "2.1.4". cur_last
                                         ' ends as the last child's number, dash-separated.
                                         Dim check_txt As String = result.Replace(".", "-")
-                                        If DirectCast(target, MyTreeViewItem).Items.Count > 0 Then
-                                            For Each sameLevelTreeView As MyTreeViewItem In DirectCast(target, MyTreeViewItem).Items
+                                        If target.Items.Count > 0 Then
+                                            For Each sameLevelTreeView As MyTreeViewItem In target.Items
                                                 If sameLevelTreeView.PosNrGes.Replace(".", "-") = check_txt Then
                                                     same_pos = True
                                                 End If
@@ -301,11 +300,11 @@ Public Class ucTemplatePosListTree
                                                 ' Only the final character is taken as a digit and
                                                 ' raised by one. For example, "2-1-4" becomes
                                                 ' "2-1-5".
-                                                Dim c_ As String = cur_last.Chars(cur_last.Length - 1)
-                                                Dim curNum1 As Integer = Integer.Parse(c_.ToString)
-                                                curNum1 = curNum1 + 1
+                                                Dim lastDigit As String = cur_last.Chars(cur_last.Length - 1)
+                                                Dim nextNumber As Integer = Integer.Parse(lastDigit)
+                                                nextNumber = nextNumber + 1
                                                 result = cur_last.Remove(cur_last.Length - 1)
-                                                result &= curNum1
+                                                result &= nextNumber
                                             Else
                                                 ' If the user declines, nothing is moved or copied,
                                                 ' but the remaining code still runs.
@@ -343,7 +342,7 @@ Public Class ucTemplatePosListTree
 
                                                 droppedTreeItm.ItemDataRow("POS_NR_GES") = droppedTreeItm.PosNrGes
 
-                                                DirectCast(target, MyTreeViewItem).Items.Add(droppedTreeItm)
+                                                target.Items.Add(droppedTreeItm)
                                                 ViewModel.TreeViewDragDropUpdate = droppedTreeItm
                                                 ViewModel.SetMyTreeViewItems(target, False)
                                             Else 'Duplicate
@@ -357,7 +356,7 @@ Public Class ucTemplatePosListTree
 
                                                 tmpRowView("IsKatalog") = False
                                                 tmpRowView("IsElement") = True
-                                                tmpRowView("KATALOG_UID") = DirectCast(target, MyTreeViewItem).ItemDataRow("KATALOG_UID").ToString
+                                                tmpRowView("KATALOG_UID") = target.ItemDataRow("KATALOG_UID").ToString
                                                 ' A fresh GUID keeps the copy apart from its source
                                                 ' row.
                                                 tmpRowView("TEMPLATE_POS_UID") = System.Guid.NewGuid.ToString
@@ -379,7 +378,7 @@ Public Class ucTemplatePosListTree
                                                 Dim newTreeItm As New MyTreeViewItem(tmpRowView)
                                                 newTreeItm.Header = newTreeItm.PosNrGes & " - " & newTreeItm.Text
 
-                                                DirectCast(target, MyTreeViewItem).Items.Add(newTreeItm)
+                                                target.Items.Add(newTreeItm)
 
                                                 ' m_NewItemInsert is set only around these calls so
                                                 ' the view model handles them as an insert. It is
