@@ -19,15 +19,6 @@ Imports Microsoft.Practices.Prism.Interactivity.InteractionRequest
 Partial Public Class AuftragEditViewModel
     Implements INotifyPropertyChanged
 
-#Region "Zusatzdaten die im Auftrag gespeichert werden"
-
-#End Region
-
-#Region "row one to edit"
-
-#End Region
-
-
     Private Sub m_SelectionSubPosTable_DefaultViewListChanged(sender As Object, e As ComponentModel.ListChangedEventArgs)
 
         Dim PosSumText As String = ""
@@ -175,12 +166,6 @@ Partial Public Class AuftragEditViewModel
         SummeAufwandGesch = GetSummeAufwandGesch()
         SummeVorschau = GetSummeVorschau()
     End Sub
-
-#Region "Private Members"
-
-
-#End Region
-
 
     ''' <summary>
     ''' Sets IsDirty from the edited row and the four selection tables, then raises

@@ -9,28 +9,6 @@ Imports Microsoft.Practices.Prism.Commands
 Partial Public Class AuftragEditViewModel
     Implements System.ComponentModel.INotifyPropertyChanged
 
-#Region "Properties"
-
-
-#End Region
-
-
-#Region "Commands"
-#End Region
-
-#Region "Events"
-#Region "ClosedEvent"
-
-
-#End Region
-
-#Region "SavingEvent"
-
-
-#End Region
-#End Region
-
-
 #Region "Commands"
 
     Private Sub Save()

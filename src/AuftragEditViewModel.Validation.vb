@@ -15,12 +15,6 @@ Partial Public Class AuftragEditViewModel
     Implements INotifyPropertyChanged
 
 
-#Region "Members"
-
-
-
-#End Region
-
 #Region "Validation"
 
 

@@ -196,10 +196,6 @@ Partial Public Class AuftragEditViewModel
     Private Const MsgNotSendable As String = "Bei dem aktuellen Status muss ein Firmenpostfach mit Mailversandkennzeichnung ""Auftrag"" und Emailadresse oder ein Ausführender/Bearbeiter ausgewählt werden."
 
 
-#Region "Canges-Events"
-#End Region
-
-
 #Region "Commands"
     Private m_CommandTestSave As DelegateCommand(Of String)
     Private m_CommandSaveOnly As DelegateCommand(Of String)
