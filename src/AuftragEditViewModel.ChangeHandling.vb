@@ -45,13 +45,13 @@ Partial Public Class AuftragEditViewModel
                     ' The key is the trade plus the unit, e.g. "12;3". This way one trade measured
                     ' in two units gives two separate sums instead of adding metres to pieces.
                     Dim kostenstelle As String = If(positionrow("Kostenstelle").ToString() = String.Empty, -1, positionrow("Kostenstelle").ToString()) & ";" & einheit
-                    Dim typeininheit As String = typ & ";" & einheit
+                    Dim typEinheit As String = typ & ";" & einheit
                     Dim wert As Double = 0
                     Dim kosten As Double = 0
                     ' Keys are added before the value is parsed. A row whose Wert or Kosten is
                     ' empty or not numeric still shows up in the summary with 0.
-                    If Not typSums.ContainsKey(typeininheit) Then
-                        typSums.Add(typeininheit, 0)
+                    If Not typSums.ContainsKey(typEinheit) Then
+                        typSums.Add(typEinheit, 0)
                     End If
                     If Not auftragSums.ContainsKey(typ) Then
                         auftragSums.Add(typ, 0)
@@ -62,7 +62,7 @@ Partial Public Class AuftragEditViewModel
                     ' TryParse uses the current culture. DBNull gives "" and is skipped, so it
                     ' does not count as an error.
                     If Double.TryParse(positionrow("Wert").ToString(), wert) Then
-                        typSums(typeininheit) += wert
+                        typSums(typEinheit) += wert
                         einheitSums(kostenstelle) += wert
                     End If
                     If Double.TryParse(positionrow("Kosten").ToString(), kosten) Then

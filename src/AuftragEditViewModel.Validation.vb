@@ -46,7 +46,7 @@ Partial Public Class AuftragEditViewModel
 
                 ' Both column lists depend on area, level and status; a null status was replaced
                 ' by 0 above for this lookup.
-                Dim aColumns As List(Of TORTERIO.BLL.FMAuftragsverwaltung.ValidateableColumn) = TORTERIO.BLL.FMAuftragsverwaltung.GetBereichAssignValidateColumns(m_DataSource, bereich, level, CType(Auftrag2Edit("StatusNum"), Integer))
+                Dim auftragColumns As List(Of TORTERIO.BLL.FMAuftragsverwaltung.ValidateableColumn) = TORTERIO.BLL.FMAuftragsverwaltung.GetBereichAssignValidateColumns(m_DataSource, bereich, level, CType(Auftrag2Edit("StatusNum"), Integer))
                 Dim posColumns As List(Of String) = TORTERIO.BLL.FMAuftragsverwaltung.GetBereichAssignValidatePosColumns(m_DataSource, bereich, level, CType(Auftrag2Edit("StatusNum"), Integer))
                 ' ClearErrors wipes every column error, so all checks below rebuild the error
                 ' state from scratch on each call.
@@ -56,7 +56,7 @@ Partial Public Class AuftragEditViewModel
                 ' checks; only the layout update still runs.
                 If Not ([TORTERIO].BLL.FMAuftragsverwaltung.IsTemplateState(m_DataSource, CInt(Auftrag2Edit("StatusNum")))) Then
 
-                    AuftragValidation.ValidateAuftrag(Auftrag2Edit.Row, AdditionalData, aColumns)
+                    AuftragValidation.ValidateAuftrag(Auftrag2Edit.Row, AdditionalData, auftragColumns)
                     AuftragValidation.ValidatePositions(m_SelectionSubPosTable, m_RecentAddedRow, posColumns)
 
                     AuftragValidation.ValidateCustomRules(m_DataSource, bereich, Me.Auftrag2Edit.Row, Me.m_SelectionSubPosTable)

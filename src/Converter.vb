@@ -35,11 +35,11 @@ Public Class ZalsaVexStandortToZustaendigkeitConverter
             End Select
             If indicator Then
                 Dim drv As DataRowView = CType(values(1), DataRowView)
-                Dim tmp = drv("OKategorie")
+                Dim currentOKategorie = drv("OKategorie")
                 ' An existing category other than -1 is never overwritten. Only DBNull or -1
                 ' is replaced by the value derived from the location.
-                If IsDBNull(tmp) OrElse tmp <> indicator Then
-                    If IsDBNull(tmp) OrElse tmp = -1 Then
+                If IsDBNull(currentOKategorie) OrElse currentOKategorie <> indicator Then
+                    If IsDBNull(currentOKategorie) OrElse currentOKategorie = -1 Then
                         drv("OKategorie") = indicator
                     End If
                 End If

@@ -92,9 +92,9 @@ Public Class ExcelExporter
 
 	Public Shared Sub ExportExcelHistorie(ByVal ds As ISHDataSource, ByVal ids As String, ByVal xlApp As Object, ByVal xlBook As Object)
 		Try
-			Dim F_HistorieSheet = xlBook.Worksheets.Add(After:=xlBook.Worksheets(1))
-			F_HistorieSheet.Select()
-			F_HistorieSheet.Name = "Historie"
+			Dim historieSheet = xlBook.Worksheets.Add(After:=xlBook.Worksheets(1))
+			historieSheet.Select()
+			historieSheet.Name = "Historie"
 
 			Dim cols As Dictionary(Of String, String) = New Dictionary(Of String, String)
 			cols.Add("PrimaryKeyValue", "AuftragsID")
@@ -108,25 +108,25 @@ Public Class ExcelExporter
 			cols.Add("TicketCRDAT", "Ticket am")
 			cols.Add("Type", "Typ")
 
-			Dim range = F_HistorieSheet.Range("A1:BZ1")
+			Dim range = historieSheet.Range("A1:BZ1")
 			For i As Integer = 0 To cols.Count - 1
 				range(1, i + 1) = cols.Values(i)
 			Next
 
 			Dim arr2(,) As Object
-			Dim F_HistorieTable As DataTable = DBLayerHistory.GetATVStautsHistory(ds, ids)
-			If Not F_HistorieTable Is Nothing Then
+			Dim historieTable As DataTable = DBLayerHistory.GetATVStautsHistory(ds, ids)
+			If Not historieTable Is Nothing Then
 				Dim cntDataRow = 1
 				Dim cntDataRowStart = 2
 				' The array is 10 rows larger than needed, and the extra rows are written back
 				' empty.
-				Dim cntDataRowEnd = F_HistorieTable.Rows.Count + 10
+				Dim cntDataRowEnd = historieTable.Rows.Count + 10
 
-				F_HistorieSheet.Range("A1:BZ" & cntDataRowEnd).NumberFormat = "@"
-				range = F_HistorieSheet.Range("A" & cntDataRowStart & ":BZ" & cntDataRowEnd)
+				historieSheet.Range("A1:BZ" & cntDataRowEnd).NumberFormat = "@"
+				range = historieSheet.Range("A" & cntDataRowStart & ":BZ" & cntDataRowEnd)
 
 				arr2 = range.Value
-				For Each dataRow As DataRow In F_HistorieTable.Rows
+				For Each dataRow As DataRow In historieTable.Rows
 					For i As Integer = 0 To cols.Count - 1
 						arr2(cntDataRow, i + 1) = dataRow(cols.Keys(i))
 					Next
@@ -135,7 +135,7 @@ Public Class ExcelExporter
 				range.Value = arr2
 			End If
 
-			Dim headerRange As Object = F_HistorieSheet.Range(F_HistorieSheet.Cells(1, 1), F_HistorieSheet.Cells(1, cols.Count))
+			Dim headerRange As Object = historieSheet.Range(historieSheet.Cells(1, 1), historieSheet.Cells(1, cols.Count))
 			With headerRange
 				.Font.Bold = True
 				.HorizontalAlignment = -4108
@@ -143,9 +143,9 @@ Public Class ExcelExporter
 				.Interior.Pattern = 1
 				.Interior.PatternColorIndex = -4105
 			End With
-			F_HistorieSheet.Cells.WrapText = False
-			F_HistorieSheet.Cells.EntireColumn.AutoFit()
-			F_HistorieSheet.Cells.EntireRow.AutoFit()
+			historieSheet.Cells.WrapText = False
+			historieSheet.Cells.EntireColumn.AutoFit()
+			historieSheet.Cells.EntireRow.AutoFit()
 			xlApp.Visible = True
 
 		Catch ex As Exception

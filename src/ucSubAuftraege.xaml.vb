@@ -72,8 +72,8 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
 
                 If columns_dt IsNot Nothing AndAlso columns_dt.Rows.Count > 0 Then
 
-                    ' Liste der archierten Spalten
-                    Dim archived_cols As New List(Of String)
+                    ' Liste der konfigurierten Spalten
+                    Dim configuredColumns As New List(Of String)
 
                     ' Anzeigename
                     ' Reihenfolge
@@ -86,7 +86,7 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
                         ' Stored in lower case, so the hide loop below matches names
                         ' case-insensitively; names with no matching grid column are stored as
                         ' well.
-                        archived_cols.Add(col("ColumnName").ToString.ToLower)
+                        configuredColumns.Add(col("ColumnName").ToString.ToLower)
 
                         Dim cn As Integer = 0
                         ' cn tracks the current index of c, which Move needs because For Each
@@ -115,7 +115,7 @@ GetType(ucSubAuftraege), New PropertyMetadata(Nothing))
                     ' Alle Spalten die nicht definiert wurden, auf Invisible setzen
                     For Each c As DataGridColumn In listgrid.Columns
                         ' Any column whose binding path is not configured is hidden.
-                        If Not archived_cols.Contains(ISH.Wpf.Common.GridViewColumnHelper.GetBindingPath(c).ToLower) Then
+                        If Not configuredColumns.Contains(ISH.Wpf.Common.GridViewColumnHelper.GetBindingPath(c).ToLower) Then
                             c.Visibility = Windows.Visibility.Collapsed
                         End If
                     Next
